@@ -1,0 +1,8 @@
+using DORVOLIO.Models;
+
+namespace DORVOLIO.Services
+{
+    public class 进货
+    {
+    }
+}

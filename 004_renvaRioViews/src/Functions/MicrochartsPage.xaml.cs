@@ -1,0 +1,35 @@
+using Microcharts;
+using Xamarin.Forms;
+using Xamarin.Forms.Xaml;
+
+namespace renvaRio.Views.Functions
+{
+    [XamlCompilation(XamlCompilationOptions.Compile)]
+    public partial class MicrochartsPage : ContentPage
+    {
+        Chart[] entries = Microcharts.Samples.Data.CreateXamarinSample();
+
+        public MicrochartsPage()
+        {
+            InitializeComponent();
+        }
+
+        protected override void OnAppearing()
+        {
+            base.OnAppearing();
+
+            // Shows the third sample on first display, independent of the stepper's starting
+            // value.
+            var chart = entries[2];
+            this.chartView.Chart = chart;
+        }
+
+        private void Slider_ValueChanged(object sender, ValueChangedEventArgs e)
+        {
+            // Stepper values past the last index wrap to the first chart; with seven samples, 0 to
+            // 6 map directly.
+            var chart = entries[(int)(e.NewValue > entries.Length - 1 ? 0 : e.NewValue)];
+            this.chartView.Chart = chart;
+        }
+    }
+}
