@@ -91,7 +91,7 @@ namespace DORVOLIO.Models
             return new List<string> { 价格1.ToString("N2"), 价格2.ToString("N2"), 价格3.ToString("N2"), 价格4.ToString("N2"), 价格5.ToString("N2"),"自定价格" };
         }
     }
-    public class OrderDetails2 : Product
+    public class OrderDetails2 : Products
     {
         public int ID { get; set; }
         public int OrderID { get; set; }

@@ -43,7 +43,9 @@ SELECT
 isnull(sum(Orders.SubTotal),0) as 合计, 
 isnull(sum(Orders.Receivd),0) as 已收款, 
 isnull(sum(Orders.SubTotal - Orders.Receivd),0) AS 未付款
-FROM    Orders 
+FROM    Orders LEFT OUTER JOIN
+            Config ON Orders.EmployeeID = Config.EmployeeID LEFT OUTER JOIN
+            Customers ON Orders.CustomerID = Customers.CustomerID
 ";
 
         private static string 单据票脚合计 = @"
@@ -209,7 +211,7 @@ FROM      [Order Details]
             return fls;
         }
 
-        public static async Task<List<Order>> 销售排行Async(DateTime Date1, DateTime Date2, string Group条件 = "GROUP BY Products.ProductName, Products.BarCode")
+        public static async Task<List<ReportTopSale>> 销售排行Async(DateTime Date1, DateTime Date2, string Group条件 = "GROUP BY Products.ProductName, Products.BarCode")
         {
             return await Task.Run(() =>
             {
@@ -217,11 +219,11 @@ FROM      [Order Details]
             });
         }
 
-        public static List<Order> 销售排行(DateTime Date1, DateTime Date2, string Group条件 = "GROUP BY Products.ProductName, Products.BarCode")
+        public static List<ReportTopSale> 销售排行(DateTime Date1, DateTime Date2, string Group条件 = "GROUP BY Products.ProductName, Products.BarCode")
         {
             string 日期条件 = "BETWEEN '" + 转换.ConvDate(Date1) + " 0:0:0' AND '" + 转换.ConvDate(Date2) + " 23:59:59'";
 
-            var fls = (List<Order>)数据连接.查询(销售排行表.Replace("{datestr}", 日期条件).Replace("{Group条件}", Group条件), 指定格式.销售排行);
+            var fls = (List<ReportTopSale>)数据连接.查询(销售排行表.Replace("{datestr}", 日期条件).Replace("{Group条件}", Group条件), 指定格式.销售排行);
             Console.WriteLine(string.Format("销售排行 记录:{0}", fls.Count()));
             return fls;
         }
