@@ -1,4 +1,3 @@
-using DORVOLIO.Extensions;
 using DORVOLIO.Models;
 using DORVOLIO.Services;
 using System;

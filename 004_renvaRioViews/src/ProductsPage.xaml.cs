@@ -10,7 +10,6 @@ using ZXing.Net.Mobile.Forms;
 
 namespace renvaRio.Views
 {
-    [XamlFilePath("Views\\Products\\ProductsPage.xaml")]
     public partial class ProductsPage : ContentPage
     {
         public ProductsPage()

@@ -1,6 +1,5 @@
 using System;
 using Xamarin.Forms;
-using renvaRio.Models;
 using renvaRio.Views;
 using DORVOLIO.ViewModels;
 using System.IO;

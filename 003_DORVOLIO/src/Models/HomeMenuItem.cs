@@ -11,7 +11,11 @@ namespace DORVOLIO.Models
         Config,
         Login,
         About,
-        Tools
+        Tools,
+        Home,
+        Profile,
+        Testa,
+        Testb
     }
     public class HomeMenuItem
     {

@@ -1,6 +1,3 @@
-using renvaRio.AppData;
-using csProxy;
-using csProxy.AppData.GRL;
 using System.Net.Http;
 using Xamarin.Essentials;
 using Xamarin.Forms;
