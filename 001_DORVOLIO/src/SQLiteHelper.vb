@@ -68,13 +68,13 @@ Public Class ClassSqlite
                 cmd.CommandText = "create table if not exists [config] (ID  integer PRIMARY KEY AUTOINCREMENT NOT NULL,	name varchar(128) COLLATE NOCASE,value nvarchar(300) NOT NULL COLLATE NOCASE);"
                 cmd.ExecuteNonQuery()
                 Debug.Write(cmd.CommandText + vbCrLf)
-                cmd.CommandText = "insert into config  (name,value)  values ('ConnectionString',N'')"
+                cmd.CommandText = "insert into config  (name,value)  values ('ConnectionString','')"
                 cmd.ExecuteNonQuery()
                 Debug.Write(cmd.CommandText + vbCrLf)
-                cmd.CommandText = "insert into config  (name,value)  values ('ddns',N'')"
+                cmd.CommandText = "insert into config  (name,value)  values ('ddns','')"
                 cmd.ExecuteNonQuery()
                 Debug.Write(cmd.CommandText + vbCrLf)
-                cmd.CommandText = "insert into config  (name,value)  values ('remark',N'')"
+                cmd.CommandText = "insert into config  (name,value)  values ('remark','')"
                 cmd.ExecuteNonQuery()
             End If
             cmd.Dispose()
