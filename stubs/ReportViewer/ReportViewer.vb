@@ -71,7 +71,7 @@ Public Class LocalReport
                 Using gfx = XGraphics.FromPdfPage(page)
                     index = DrawPage(lines, index, CSng(page.Width.Point - 80), CSng(page.Height.Point - 80),
                         Sub(text, isBold, r)
-                            Dim box As New XRect(r.X + 40, r.Y + 40, r.Width, r.Height)
+                            Dim box As New XRect(r.X + 40, r.Y + 40, r.Width - 4, r.Height)
                             Dim state = gfx.Save()
                             gfx.IntersectClip(box)
                             gfx.DrawString(text, If(isBold, bold, regular), XBrushes.Black, box, XStringFormats.CenterLeft)
