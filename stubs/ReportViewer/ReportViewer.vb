@@ -42,7 +42,6 @@ Public Class ReportViewer
     Public ReadOnly Property LocalReport As New LocalReport()
     Public ReadOnly Property DisplayMode As DisplayMode = DisplayMode.Normal
     Public Property ZoomMode As ZoomMode = ZoomMode.FullPage
-    Public Property ZoomPercent As Integer = 100
     Public Property DocumentMapWidth As Integer
 
     Public Sub SetDisplayMode(mode As DisplayMode)
@@ -58,7 +57,7 @@ Public Class LocalReport
     Public Property DisplayName As String = ""
 
     ''' <summary>Only "PDF" is rendered.</summary>
-    Public Function Render(format As String, Optional deviceInfo As String = Nothing) As Byte()
+    Public Function Render(format As String) As Byte()
         If Not String.Equals(format, "PDF", StringComparison.OrdinalIgnoreCase) Then Throw New NotSupportedException("The ReportViewer stand-in renders PDF only, not " & format)
         If GlobalFontSettings.FontResolver Is Nothing Then GlobalFontSettings.FontResolver = New SystemFontResolver()
         Dim lines = TextLines()
