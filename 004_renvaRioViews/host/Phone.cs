@@ -28,6 +28,8 @@ namespace renvaRio.Host
         public static readonly ConcurrentQueue<string> Answers = new ConcurrentQueue<string>();
         public static readonly List<string> Dialogs = new List<string>();
         static bool started;
+        // MessagingCenter holds its subscribers weakly, so the dialogs' subscriber is kept here.
+        static readonly object receiver = new object();
 
         public static void Start()
         {
@@ -38,7 +40,15 @@ namespace renvaRio.Host
             DependencyService.Register<ISystemResourcesProvider, SystemResources>();
             DependencyService.Register<INotificationManager, NotificationManager>();
             DependencyService.Register<IIPAddressManager, IPAddressManager>();
-            var receiver = new object();
+            AnswerDialogs();
+        }
+
+        /// <summary>Subscribes the answers to the pages' dialogs (again after MessagingCenter was cleared).</summary>
+        public static void AnswerDialogs()
+        {
+            MessagingCenter.Unsubscribe<Page, AlertArguments>(receiver, Page.AlertSignalName);
+            MessagingCenter.Unsubscribe<Page, ActionSheetArguments>(receiver, Page.ActionSheetSignalName);
+            MessagingCenter.Unsubscribe<Page, PromptArguments>(receiver, Page.PromptSignalName);
             MessagingCenter.Subscribe<Page, AlertArguments>(receiver, Page.AlertSignalName, (page, a) =>
                 a.SetResult(Answer($"{a.Title}: {a.Message} [{a.Accept}|{a.Cancel}]", a.Cancel) == a.Accept));
             MessagingCenter.Subscribe<Page, ActionSheetArguments>(receiver, Page.ActionSheetSignalName, (page, a) =>
@@ -46,6 +56,76 @@ namespace renvaRio.Host
             MessagingCenter.Subscribe<Page, PromptArguments>(receiver, Page.PromptSignalName, (page, a) =>
                 a.SetResult(Answer($"{a.Title}: {a.Message} ({a.InitialValue})", null)));
         }
+
+        /// <summary>
+        /// The part of Android's LoadApplication and page renderers in the pages' lifecycle: the page
+        /// a menu choice, push, pop or modal shows appears once its transition is over (here 50 ms
+        /// later, if it is still shown then); the page it covers or removes disappears at once.
+        /// </summary>
+        public static void LoadApplication(Application app)
+        {
+            app.ModalPushed += (s, e) => { Hide(Shown(app, Modals(app).Count - 2)); Appear(app, e.Modal); };
+            app.ModalPopped += (s, e) => { ((IPageController)e.Modal).SendDisappearing(); Appear(app, Shown(app, Modals(app).Count - 1)); };
+            Watch(app, app.MainPage);
+            Appear(app, app.MainPage);
+        }
+
+        /// <summary>Waits for the condition, checking every 20 ms; false when it is still unmet after the timeout.</summary>
+        public static bool WaitFor(Func<bool> condition, int timeoutMs = 10000)
+        {
+            for (var clock = System.Diagnostics.Stopwatch.StartNew(); clock.ElapsedMilliseconds < timeoutMs; Thread.Sleep(20))
+                if (condition()) return true;
+            return condition();
+        }
+
+        static IReadOnlyList<Page> Modals(Application app) => app.MainPage.Navigation.ModalStack;
+
+        static Page Shown(Application app, int modal) => modal >= 0 ? Modals(app)[modal] : app.MainPage;
+
+        static void Watch(Application app, Page page)
+        {
+            if (page is MasterDetailPage md)
+            {
+                md.PropertyChanging += (s, e) => { if (e.PropertyName == "Detail") Hide(md.Detail); };
+                md.PropertyChanged += (s, e) => { if (e.PropertyName == "Detail") { Watch(app, md.Detail); Appear(app, md.Detail); } };
+                Watch(app, md.Detail);
+            }
+            else if (page is NavigationPage nav)
+            {
+                nav.Pushed += (s, e) => { Hide(nav.Navigation.NavigationStack.Reverse().Skip(1).FirstOrDefault()); Appear(app, e.Page); };
+                nav.Popped += (s, e) => { Hide(e.Page); Appear(app, nav.CurrentPage); };
+            }
+        }
+
+        static void Hide(Page page)
+        {
+            if (page is MasterDetailPage md) { Hide(md.Master); Hide(md.Detail); }
+            if (page is NavigationPage nav) Hide(nav.CurrentPage);
+            if (page != null) ((IPageController)page).SendDisappearing();
+        }
+
+        static void Appear(Application app, Page page) => ThreadPool.QueueUserWorkItem(_ =>
+        {
+            Thread.Sleep(50);
+            if (IsShown(app, page)) Show(page);
+        });
+
+        static void Show(Page page)
+        {
+            // Shown by a renderer: its alerts, sheets and prompts go out (those asked before wait till now).
+            typeof(VisualElement).GetProperty("IsPlatformEnabled", BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic).SetValue(page, true);
+            ((IPageController)page).SendAppearing();
+            if (page is MasterDetailPage md) { Show(md.Master); Show(md.Detail); }
+            if (page is NavigationPage nav) Show(nav.CurrentPage);
+        }
+
+        static bool IsShown(Application app, Page page) => page.Parent switch
+        {
+            NavigationPage nav => nav.CurrentPage == page && IsShown(app, nav),
+            MasterDetailPage md => (md.Detail == page || md.Master == page) && IsShown(app, md),
+            Application _ => Modals(app).LastOrDefault() == page || (page == app.MainPage && Modals(app).Count == 0),
+            _ => false
+        };
 
         static string Answer(string shown, string cancel)
         {

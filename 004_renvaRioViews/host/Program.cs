@@ -5,12 +5,14 @@ using renvaRio.Host;
 using renvaRio.Views;
 using System;
 using System.Collections.Generic;
-using System.Threading;
 using Xamarin.Forms;
 
 Phone.Start();
 var app = new renvaRio.App();
-Thread.Sleep(2000);
+Phone.LoadApplication(app);
+// The app's start goes on in the background: the shop's settings, or the alert that the database
+// can't be reached (none after a failed auto-login).
+Phone.WaitFor(() => renvaRio.App.cfgs != null || Phone.Dialogs.Count > 0 || DORVOLIO.Login.ErrMsg.Length > 0, 20000);
 var main = (MainPage)app.MainPage;
 Console.WriteLine("page: " + ((NavigationPage)main.Detail).CurrentPage.GetType().Name);
 var menu = main.Master.FindByName<ListView>("ListViewMenu");
