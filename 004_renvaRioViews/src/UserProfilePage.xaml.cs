@@ -21,6 +21,7 @@ namespace renvaRio.Views
                 if (DORVOLIO.Login.IsAuthenticated)
                 {
                     DORVOLIO.Login.IsAuthenticated = false;
+                    MessagingCenter.Send<UserProfilePage, string>(this, "Authent", "");
                     this.OnAppearing();
                 }
                 else
