@@ -227,12 +227,13 @@ Public Class FormExtFuns
         Try
             Dim msg As String
             ' An order with no detail rows is counted as finished but raises no Completed event,
-            ' so the progress bar does not advance for it.
+            ' so the progress bar does not advance for it; when it is the last to finish, it shows the summary.
             If MsSQL.SQL_quiry1(String.Format("select count(*) from [Order Details] where OrderID={0}", arr1(0)), False, False) = 0 Then
                 msg = String.Format("{0} , 单号 {1} 不存在 ", Now.ToString, arr1(0))
                 Console.WriteLine(msg)
                 Invoke(New 信息Delegate(AddressOf Thread信息Err), msg)
                 ThreadRowCountCompleted += 1
+                If ThreadRowCount = ThreadRowCountCompleted Then ThreadRowCount = 0 : ThreadRowCountCompleted = 0 : Invoke(New initDelegate(AddressOf ThreadCompletedAll))
                 Exit Sub
             End If
             手撸控件.打印(arr1)
