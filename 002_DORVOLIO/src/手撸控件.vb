@@ -62,7 +62,7 @@ Public Module 手撸控件
             Directory.CreateDirectory(folder)
             File.WriteAllBytes(Path.Combine(folder, OrderID & ".pdf"), 报表.LocalReport.Render("PDF"))
         Else
-            Console.WriteLine(报表.LocalReport.Print())
+            报表.PrintDialog()
         End If
     End Sub
 

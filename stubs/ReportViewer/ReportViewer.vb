@@ -1,7 +1,8 @@
 ' Stand-in for Microsoft.Reporting.WinForms (assembly Microsoft.ReportViewer.WinForms, the ReportViewer
 ' control and its LocalReport), which no package registry here serves. It keeps the members the project
 ' calls. LocalReport.Render("PDF") draws the bound rows plainly with PDFsharp: a title, then for each data
-' source its name, its column names and its rows. LocalReport.Print sends the same to the default printer.
+' source its name, its column names and its rows. ReportViewer.PrintDialog sends the same to the default
+' printer (no dialog is shown).
 ' The .rdlc layout is not read; its resource name is the title when no DisplayName is given.
 Imports System.ComponentModel
 Imports System.Drawing
@@ -47,6 +48,13 @@ Public Class ReportViewer
     Public Sub SetDisplayMode(mode As DisplayMode)
         _DisplayMode = mode
     End Sub
+
+    ''' <summary>Prints on the default printer: OK when printed, Cancel when there is no printer.</summary>
+    Public Function PrintDialog() As DialogResult
+        Dim message = LocalReport.Print()
+        Console.WriteLine(message)
+        Return If(message.StartsWith("Printed"), DialogResult.OK, DialogResult.Cancel)
+    End Function
 End Class
 
 Public Class LocalReport
@@ -56,10 +64,13 @@ Public Class LocalReport
     Public Property ReportEmbeddedResource As String = ""
     Public Property DisplayName As String = ""
 
+    Shared Sub New()
+        GlobalFontSettings.FontResolver = New SystemFontResolver()
+    End Sub
+
     ''' <summary>Only "PDF" is rendered.</summary>
     Public Function Render(format As String) As Byte()
         If Not String.Equals(format, "PDF", StringComparison.OrdinalIgnoreCase) Then Throw New NotSupportedException("The ReportViewer stand-in renders PDF only, not " & format)
-        If GlobalFontSettings.FontResolver Is Nothing Then GlobalFontSettings.FontResolver = New SystemFontResolver()
         Dim lines = TextLines()
         Dim regular As New XFont("Sans", 9), bold As New XFont("Sans", 9, XFontStyleEx.Bold)
         Using doc As New PdfDocument()
@@ -86,7 +97,7 @@ Public Class LocalReport
     End Function
 
     ''' <summary>Prints on the default printer; with none, prints nothing and returns a message saying so.</summary>
-    Public Function Print() As String
+    Friend Function Print() As String
         Dim doc As New PrintDocument()
         If PrinterSettings.InstalledPrinters.Count = 0 OrElse Not doc.PrinterSettings.IsValid Then Return "No printer: nothing printed."
         Dim lines = TextLines(), index = 0
