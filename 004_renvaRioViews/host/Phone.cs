@@ -58,9 +58,10 @@ namespace renvaRio.Host
         }
 
         /// <summary>
-        /// The part of Android's LoadApplication and page renderers in the pages' lifecycle: the page
-        /// a menu choice, push, pop or modal shows appears once its transition is over (here 50 ms
-        /// later, if it is still shown then); the page it covers or removes disappears at once.
+        /// The part of Android's LoadApplication and page renderers in the pages' lifecycle: a push or
+        /// pop takes its transition (50 ms); the page a menu choice, push, pop or modal shows appears
+        /// 50 ms after it is shown, if it is still shown then; the page it covers or removes
+        /// disappears at once.
         /// </summary>
         public static void LoadApplication(Application app)
         {
@@ -92,6 +93,9 @@ namespace renvaRio.Host
             }
             else if (page is NavigationPage nav)
             {
+                // A push or pop takes its transition; the page leaves the stack when it is over.
+                ((INavigationPageController)nav).PushRequested += (s, e) => e.Task = Task.Delay(50).ContinueWith(_ => true);
+                ((INavigationPageController)nav).PopRequested += (s, e) => e.Task = Task.Delay(50).ContinueWith(_ => true);
                 nav.Pushed += (s, e) => { Hide(nav.Navigation.NavigationStack.Reverse().Skip(1).FirstOrDefault()); Appear(app, e.Page); };
                 nav.Popped += (s, e) => { Hide(e.Page); Appear(app, nav.CurrentPage); };
             }
@@ -154,7 +158,7 @@ namespace renvaRio.Host
             };
             public Color GetNamedColor(string name) => Color.Default;
             public Task<Stream> GetStreamAsync(Uri uri, CancellationToken cancellationToken) => new System.Net.Http.HttpClient().GetStreamAsync(uri);
-            public IIsolatedStorageFile GetUserStoreForApplication() => null;
+            public IIsolatedStorageFile GetUserStoreForApplication() => new AppStorage();
             public void OpenUriAction(Uri uri) => Console.WriteLine("[open] " + uri);
             public void QuitApplication() => Console.WriteLine("[quit]");
             public SizeRequest GetNativeSize(VisualElement view, double widthConstraint, double heightConstraint) => new SizeRequest(new Size(100, 40));
@@ -167,6 +171,20 @@ namespace renvaRio.Host
                     if (!callback()) timer.Dispose();
                 }, null, interval, interval);
             }
+        }
+
+        /// <summary>The app's own storage (the image cache): a folder in this machine's temp folder.</summary>
+        class AppStorage : IIsolatedStorageFile
+        {
+            static readonly string root = Path.Combine(Path.GetTempPath(), "renvaRio-storage");
+            static string Full(string path) => Path.Combine(root, path);
+            public Task CreateDirectoryAsync(string path) => Task.FromResult(Directory.CreateDirectory(Full(path)));
+            public Task<bool> GetDirectoryExistsAsync(string path) => Task.FromResult(Directory.Exists(Full(path)));
+            public Task<bool> GetFileExistsAsync(string path) => Task.FromResult(File.Exists(Full(path)));
+            public Task<DateTimeOffset> GetLastWriteTimeAsync(string path) => Task.FromResult(new DateTimeOffset(File.GetLastWriteTimeUtc(Full(path))));
+            public Task<Stream> OpenFileAsync(string path, FileMode mode, FileAccess access) => OpenFileAsync(path, mode, access, FileShare.Read);
+            public Task<Stream> OpenFileAsync(string path, FileMode mode, FileAccess access, FileShare share) =>
+                Task.FromResult<Stream>(new FileStream(Full(path), mode, access, share));
         }
 
         class TimerTicker : Ticker
