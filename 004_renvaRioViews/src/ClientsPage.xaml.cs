@@ -38,10 +38,10 @@ namespace renvaRio.Views
 
         async void 初始化()
         {
-            // A non-null BindingContext (the id sent by "SelectClient") always wins over the typed
+            // A non-empty BindingContext (the id sent by "SelectClient") always wins over the typed
             // text, so once an id arrives the search bar text is ignored. An empty term clears the
             // list instead of querying.
-            var str = this.BindingContext != null ? this.BindingContext.ToString() : searchBar.Text ?? "";
+            var str = !string.IsNullOrEmpty(this.BindingContext?.ToString()) ? this.BindingContext.ToString() : searchBar.Text ?? "";
             if (str == "")
             {
                 this.listView.ItemsSource = null;
