@@ -126,6 +126,10 @@ namespace renvaRio.Tests
             ((IVisualElementController)bar).SetValueFromRenderer(VisualElement.IsFocusedPropertyKey, false);
         }
 
+        /// <summary>Taps the list's row of that item (ItemTapped, then the selection).</summary>
+        public static void Tap(this ListView list, object item) =>
+            list.NotifyRowTapped(((IEnumerable)list.ItemsSource).Cast<object>().ToList().IndexOf(item), null);
+
         /// <summary>The items the list shows once they are there.</summary>
         public static List<T> Rows<T>(this ListView list, Func<List<T>, bool> ready)
         {
