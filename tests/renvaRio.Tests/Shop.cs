@@ -28,6 +28,19 @@ namespace renvaRio.Tests
         static string Port => Environment.GetEnvironmentVariable("SQLSERVER_PORT") ?? "14330";
         public static App App;
         public static string Database, Preferences;
+        static readonly StringBuilder log = new StringBuilder();
+        static Tee tee;
+
+        /// <summary>What the app wrote to the device's log (the console) since it started.</summary>
+        public static string Log { get { lock (log) return log.ToString(); } }
+
+        class Tee : StringWriter
+        {
+            readonly TextWriter console = Console.Out;
+            public override void Write(char value) { lock (log) log.Append(value); console.Write(value); }
+            public override void Write(string value) { lock (log) log.Append(value); console.Write(value); }
+            public override void WriteLine(string value) => Write(value + "\n");
+        }
 
         public static App Start(bool rights = true, bool autologin = true, string port = null, string password = "1")
         {
@@ -44,6 +57,8 @@ namespace renvaRio.Tests
         public static App Launch()
         {
             SynchronizationContext.SetSynchronizationContext(null);
+            if (tee == null) Console.SetOut(tee = new Tee());
+            lock (log) log.Clear();
             Phone.Start();
             typeof(MessagingCenter).GetMethod("ClearSubscribers", BindingFlags.NonPublic | BindingFlags.Instance | BindingFlags.Static)
                 .Invoke(MessagingCenter.Instance, null);
@@ -98,8 +113,9 @@ namespace renvaRio.Tests
 
         public static T Shown<T>() where T : Page
         {
-            Wait(() => Top is T, typeof(T).Name + " shown");
-            Thread.Sleep(100); // its Appearing
+            var appeared = typeof(Page).GetField("_hasAppeared", BindingFlags.NonPublic | BindingFlags.Instance);
+            Wait(() => Top is T page && (bool)appeared.GetValue(page), typeof(T).Name + " shown");
+            Thread.Sleep(100); // what it does on appearing
             return (T)Top;
         }
 
@@ -129,6 +145,10 @@ namespace renvaRio.Tests
         /// <summary>Taps the list's row of that item (ItemTapped, then the selection).</summary>
         public static void Tap(this ListView list, object item) =>
             list.NotifyRowTapped(((IEnumerable)list.ItemsSource).Cast<object>().ToList().IndexOf(item), null);
+
+        /// <summary>The row's cell as the list makes it for that item.</summary>
+        public static View Cell(this ListView list, object item) =>
+            ((ViewCell)((ITemplatedItemsView<Cell>)list).TemplatedItems[((IEnumerable)list.ItemsSource).Cast<object>().ToList().IndexOf(item)]).View;
 
         /// <summary>The items the list shows once they are there.</summary>
         public static List<T> Rows<T>(this ListView list, Func<List<T>, bool> ready)
