@@ -64,6 +64,7 @@ namespace renvaRio.Views
 
             MessagingCenter.Subscribe<ClientEntryPage, int>(this, "SelectClient", async (sender, arg) =>
             {
+                if (Parent == null) return; // the page of an order closed before, still subscribed
                 await DORVOLIO.S.SQL_quiry1A($"Update Orders set CustomerID={arg} where OrderID={ContextOrder.OrderID}",false,false);
                 // Both the ID and the displayed name are set to the selected number, so the title
                 // shows the customer ID until the header is reloaded.
@@ -76,6 +77,7 @@ namespace renvaRio.Views
 
             MessagingCenter.Subscribe<OrderFinPage, int>(this, "FinOrders", async (sender, arg) =>
             {
+                if (Parent == null) return;
                 orderInfoBox.IsVisible = true;
                 // The header is reloaded from storage after finishing so that the status and
                 // totals are current. Choosing the first button returns to the order list.
@@ -85,6 +87,7 @@ namespace renvaRio.Views
 
             MessagingCenter.Subscribe<OrderFinPage, int>(this, "Refresh", (sender, arg) =>
             {
+                if (Parent == null) return;
                 orderInfoBox.IsVisible = true;
                 this.BindingContext = DORVOLIO.Services.销售.单据头(ContextOrder.OrderID);
             });
