@@ -98,6 +98,9 @@ namespace renvaRio.Tests
             Assert.Equal("V77", Exec("select VIPID from Customers where CompanyName = 'Bodega Sur'"));
 
             Menu<OrdersListPage>("销售").Click("新单");
+            int closed = ((Order)Shown<OrderPage>().BindingContext).OrderID;
+            Top.Navigation.PopAsync();
+            Shown<OrdersListPage>().Click("新单");
             var order = Shown<OrderPage>();
             order.Find<Button>("btnClient").Click();
             var choose = Shown<ClientsPage>();
@@ -108,6 +111,7 @@ namespace renvaRio.Tests
             Assert.Same(order, Shown<OrderPage>());
             int bodega = Convert.ToInt32(Exec("select CustomerID from Customers where CompanyName = 'Bodega Sur'"));
             Wait(() => Exec("select CustomerID from Orders where OrderID = @o", ("@o", ((Order)order.BindingContext).OrderID)) is int c && c == bodega, "the order's client");
+            Assert.Null(Exec("select CustomerID from Orders where OrderID = @o", ("@o", closed)));
         }
 
         static Editor Editor(Page page, string placeholder) => All(page).OfType<Editor>().Single(e => e.Placeholder == placeholder);
