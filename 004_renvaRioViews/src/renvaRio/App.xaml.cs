@@ -66,10 +66,7 @@ namespace renvaRio
             Console.WriteLine(String.Format("\r\n***初始化1耗时:{0}毫秒", swpub.ElapsedMilliseconds));
             if (SettingsItems.Autologin)
             { 登录(con);
-                if(DORVOLIO.Login.ErrMsg.Length == 0)
-                {
                     初始化(con);
-                }
             }
             else 初始化(con);
 
