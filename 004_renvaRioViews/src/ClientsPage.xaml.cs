@@ -38,17 +38,18 @@ namespace renvaRio.Views
 
         async void 初始化()
         {
-            // A non-empty BindingContext (the id sent by "SelectClient") always wins over the typed
-            // text, so once an id arrives the search bar text is ignored. An empty term clears the
-            // list instead of querying.
-            var str = !string.IsNullOrEmpty(this.BindingContext?.ToString()) ? this.BindingContext.ToString() : searchBar.Text ?? "";
+            // A non-empty BindingContext (the id sent by "SelectClient", or the order's client) always
+            // wins over the typed text: the client with that id is listed, so once an id arrives the
+            // search bar text is ignored. An empty term clears the list instead of querying.
+            var id = this.BindingContext?.ToString() ?? "";
+            var str = id != "" ? id : searchBar.Text ?? "";
             if (str == "")
             {
                 this.listView.ItemsSource = null;
                 return;
             }
             
-            this.listView.ItemsSource = await 客户.查询Async(str);
+            this.listView.ItemsSource = await 客户.查询Async(id != "" ? "" : str, id);
         }
 
         protected override void OnAppearing()

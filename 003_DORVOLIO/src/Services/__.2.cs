@@ -53,11 +53,11 @@ SELECT CustomerID as ID
             }
             return fls;
         }
-        public static async Task<List<Clients>> 查询Async(string 查询文字)
+        public static async Task<List<Clients>> 查询Async(string 查询文字, string ClientID = "")
         {
             return await Task.Run(() =>
             {
-                return 查询(查询文字);
+                return 查询(查询文字, ClientID);
             });
         }
 
