@@ -67,6 +67,7 @@ namespace renvaRio.Views
         protected override void OnAppearing()
         {
             base.OnAppearing();
+            btnNew.IsEnabled = Authoritys.Sale_Product_Customer; // the menu keeps this page across logins
             初始化();
         }
 
