@@ -73,12 +73,14 @@ namespace renvaRio.Tests
             Authoritys.EmployeName = "";
             Authoritys.Sale_Product_Customer = Authoritys.ReportHide = false;
             App.cfgs = null;
+            foreach (var name in new[] { "类别表", "类别IDlist", "类别list" })
+                typeof(App).GetField(name, BindingFlags.NonPublic | BindingFlags.Static).SetValue(null, null);
             App.SettingsItems = new Settings();
             Environment.SetEnvironmentVariable("RENVARIO_PREFERENCES", Preferences);
 
             App = new App();
             Phone.LoadApplication(App);
-            Wait(() => App.SettingsItems.UUID != null && (App.cfgs != null || Login.ErrMsg.Length > 0 || Dialogs.Any()), "the app's start", 60000);
+            Wait(() => App.SettingsItems.UUID != null && (App.cfgs != null || Dialogs.Any()), "the app's start", 60000);
             return App;
         }
 
@@ -201,14 +203,14 @@ namespace renvaRio.Tests
         public static int Client(string name, string phone) =>
             Convert.ToInt32(Exec("insert into Customers (CompanyName, Phone) values (@n, @p) select scope_identity()", ("@n", name), ("@p", phone)));
 
-        /// <summary>The text of the receipt printer's job that holds the marker, or "".</summary>
-        public static string Printed(string marker)
+        /// <summary>The text of the receipt printer's job (since that time) that holds the marker, or "".</summary>
+        public static string Printed(string marker, DateTime since = default)
         {
             string folder = Environment.GetEnvironmentVariable("PRINTER_OUT") ?? "/tmp/printer-out";
             Encoding.RegisterProvider(CodePagesEncodingProvider.Instance);
             string found = "";
-            Phone.WaitFor(() => (found = Directory.GetFiles(folder, "job-*").Select(f => Encoding.GetEncoding("GB18030").GetString(File.ReadAllBytes(f)))
-                .FirstOrDefault(t => t.Contains(marker)) ?? "") != "");
+            Phone.WaitFor(() => (found = Directory.GetFiles(folder, "job-*").Where(f => File.GetLastWriteTime(f) >= since)
+                .Select(f => Encoding.GetEncoding("GB18030").GetString(File.ReadAllBytes(f))).FirstOrDefault(t => t.Contains(marker)) ?? "") != "");
             return found;
         }
     }

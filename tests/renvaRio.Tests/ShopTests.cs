@@ -112,6 +112,9 @@ namespace renvaRio.Tests
             int bodega = Convert.ToInt32(Exec("select CustomerID from Customers where CompanyName = 'Bodega Sur'"));
             Wait(() => Exec("select CustomerID from Orders where OrderID = @o", ("@o", ((Order)order.BindingContext).OrderID)) is int c && c == bodega, "the order's client");
             Assert.Null(Exec("select CustomerID from Orders where OrderID = @o", ("@o", closed)));
+            order.Find<Button>("btnClient").Click();
+            list = Shown<ClientsPage>().Find<ListView>("listView");
+            Assert.Equal("Bodega Sur", list.Rows<Clients>(r => r.Count > 0).Single().客户名称);
         }
 
         static Editor Editor(Page page, string placeholder) => All(page).OfType<Editor>().Single(e => e.Placeholder == placeholder);

@@ -22,12 +22,13 @@ namespace renvaRio.Tests
             var d = Xamarin.Essentials.DeviceInfo.Platform + " " + Xamarin.Essentials.DeviceInfo.Model + Xamarin.Essentials.DeviceInfo.VersionString;
             Assert.Equal(d, App.SettingsItems.UUID);
 
-            var closed = new TcpListener(IPAddress.Loopback, 0);
-            closed.Start();
-            string port = ((IPEndPoint)closed.LocalEndpoint).Port.ToString();
-            closed.Stop();
-            Start(autologin: false, port: port);
+            var noServer = new TcpListener(IPAddress.Loopback, 0); // a port where no SQL Server answers
+            noServer.Start();
+            System.Threading.Tasks.Task.Run(() => { while (true) noServer.AcceptTcpClient().Close(); });
+            Start(port: ((IPEndPoint)noServer.LocalEndpoint).Port.ToString());
             Assert.Equal("数据连接异常: 请进入配置界面重新设置 [|OK]", Dialog("数据连接异常"));
+            Assert.Contains("登录", MenuTitles);
+            noServer.Stop();
         }
     
         [Fact]
@@ -94,6 +95,33 @@ namespace renvaRio.Tests
             Assert.True(profile.Find<StackLayout>("LoginBox").IsVisible);
             profile.Find<Button>("btnLogin").Click();
             Wait(() => Login.IsAuthenticated && MenuTitles.Contains("注销"), "the login from the profile page");
+        }
+    
+        [Fact]
+        public void Rights_follow_the_user_logged_in_also_on_pages_opened_before()
+        {
+            Start(rights: false);
+            Assert.Equal(new[] { "主页", "商品", "注销", "设置", "工具", "关于" }, MenuTitles);
+            Product("6901", "可乐", 3.5);
+            var products = Menu<ProductsPage>("商品");
+            var add = products.ToolbarItems.Single(t => t.Text.Trim() == "+");
+            Assert.False(add.IsEnabled);
+            products.Find<SearchBar>("searchBar").Type("6901");
+            var list = products.Find<ListView>("listView");
+            list.Tap(list.Rows<DORVOLIO.Models.Products>(r => r.Count == 1)[0]);
+            var entry = Shown<ProductEntryPage>();
+            Assert.False(entry.Find<Button>("btnSave").IsEnabled);
+            Assert.Equal(new[] { "饮料", "食品" }, entry.Find<Picker>("pickerCategory").ItemsSource.Cast<string>());
+            entry.Find<Button>("btnCancel").Click();
+
+            Exec("insert into Config (UserID, Password, Sale_Product_Customer, ReportHide) values ('bo', '2', 1, 1)");
+            var config = Menu<ConfigPage>("设置");
+            config.Field<Entry>("用户名").Type("bo");
+            config.Field<Entry>("密码").Type("2");
+            config.Field<Button>("密码").Click();
+            Wait(() => MenuTitles.Contains("销售"), "the menu of bo");
+            Assert.Same(products, Menu<ProductsPage>("商品"));
+            Assert.True(add.IsEnabled);
         }
     }
 }
