@@ -92,7 +92,9 @@ namespace renvaRio.Tests
             page.Click("新客户");
             entry = Shown<ClientEntryPage>();
             Editor(entry, "客户名称").Type("Bodega Sur");
-            Editor(entry, "VIP卡号").Type("V77");
+            Environment.SetEnvironmentVariable("RENVARIO_SCAN_CODE", "v77 ");
+            entry.Click("扫码");
+            Wait(() => Editor(entry, "VIP卡号").Text == "V77", "the scanned VIP card");
             entry.Click("保存");
             Shown<ClientsPage>();
             Assert.Equal("V77", Exec("select VIPID from Customers where CompanyName = 'Bodega Sur'"));
