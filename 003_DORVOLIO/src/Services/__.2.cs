@@ -143,7 +143,7 @@ SELECT CustomerID as ID
 
             if (客户.UpdateImage && 客户.Picture != null)
             {
-                string 查询语句 = string.Format(@"update Customers set Picture = @Content Where CustomerID={0}", 客户.ID);
+                string 查询语句 = string.Format(@"update Customers set Picture = @Content Where CustomerID={0}", 客户.ID != 0 ? 客户.ID.ToString() : 修改数据);
                 using (System.Data.SqlClient.SqlConnection con = new System.Data.SqlClient.SqlConnection(MsSQL.ConnectionString))
                 {
                     using (var cmd = new System.Data.SqlClient.SqlCommand(查询语句, con))

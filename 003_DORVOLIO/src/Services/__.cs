@@ -188,7 +188,7 @@ Where ProductID={14}",
 
             if (商品.UpdateImage && 商品.Image != null)
             {
-                string 查询语句 = string.Format(@"update products set Image = @Content Where ProductID={0}", 商品.ID);
+                string 查询语句 = string.Format(@"update products set Image = @Content Where ProductID={0}", 商品.ID != 0 ? 商品.ID.ToString() : 修改数据);
                 using (System.Data.SqlClient.SqlConnection con = new System.Data.SqlClient.SqlConnection(MsSQL.ConnectionString))
                 {
                     using (var cmd = new System.Data.SqlClient.SqlCommand(查询语句, con))
