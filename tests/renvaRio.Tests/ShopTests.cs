@@ -119,6 +119,38 @@ namespace renvaRio.Tests
             Assert.Equal("Bodega Sur", list.Rows<Clients>(r => r.Count > 0).Single().客户名称);
         }
 
+        static void TakePhoto(Page page, string image)
+        {
+            renvaRio.Host.Phone.Answers.Enqueue("拍照");
+            var view = page.Find<View>(image);
+            ((TapGestureRecognizer)view.GestureRecognizers[0]).SendTapped(view);
+        }
+
+        [Fact]
+        public void New_clients_and_products_keep_the_photo_taken()
+        {
+            Start();
+            string photo = Path.Combine(Path.GetTempPath(), Database + ".jpg");
+            File.WriteAllBytes(photo, new byte[] { 0xFF, 0xD8, 7, 0xFF, 0xD9 });
+            Environment.SetEnvironmentVariable("RENVARIO_CAMERA_FILE", photo);
+            Menu<ClientsPage>("客户").Click("新客户");
+            var client = Shown<ClientEntryPage>();
+            Editor(client, "客户名称").Type("Bodega Sur");
+            TakePhoto(client, "UserLogo");
+            Wait(() => ((Clients)client.BindingContext).UpdateImage, "the client's photo");
+            client.Click("保存");
+            Wait(() => Exec("select Picture from Customers") is byte[] b && b.Length == 5, "the client's photo stored");
+
+            Menu<ConfigPage>("设置").Field<Switch>("商品图片直存数据库").IsToggled = true;
+            Menu<ProductsPage>("商品").Click("+");
+            var product = Shown<ProductEntryPage>();
+            Editor(product, "商品").Type("芬达");
+            TakePhoto(product, "PhotoImage");
+            Wait(() => ((Products)product.BindingContext).UpdateImage, "the product's photo");
+            product.Click("保存");
+            Wait(() => Exec("select Image from Products") is byte[] b && b.Length == 5, "the product's photo stored");
+        }
+
         static Editor Editor(Page page, string placeholder) => All(page).OfType<Editor>().Single(e => e.Placeholder == placeholder);
     }
 }
