@@ -27,6 +27,7 @@ namespace renvaRio.Views
                     await Navigation.PushAsync(new ClientEntryPage() { BindingContext = e.SelectedItem as DORVOLIO.Models.Clients });
             });
             MessagingCenter.Subscribe<ClientEntryPage, int>(this, "SelectClient", async (sender, arg) => {
+                if (!System.Linq.Enumerable.Contains(sender.Navigation.NavigationStack, this)) return; // chosen in another section, or this page is closed
                 // The page's own BindingContext holds the returned id; popping back fires
                 // OnAppearing, which runs the search with it.
                 this.BindingContext = arg;
