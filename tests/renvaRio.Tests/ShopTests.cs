@@ -117,6 +117,9 @@ namespace renvaRio.Tests
             order.Find<Button>("btnClient").Click();
             list = Shown<ClientsPage>().Find<ListView>("listView");
             Assert.Equal("Bodega Sur", list.Rows<Clients>(r => r.Count > 0).Single().客户名称);
+            page = Menu<ClientsPage>("客户");
+            page.Find<SearchBar>("searchBar").Type("roma");
+            Assert.Equal("Bar Roma", page.Find<ListView>("listView").Rows<Clients>(r => r.Count > 0 && r[0].客户名称 != "Bodega Sur").Single().客户名称);
         }
 
         static void TakePhoto(Page page, string image)
