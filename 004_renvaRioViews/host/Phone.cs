@@ -31,8 +31,12 @@ namespace renvaRio.Host
         // MessagingCenter holds its subscribers weakly, so the dialogs' subscriber is kept here.
         static readonly object receiver = new object();
 
+        static Looper looper;
+
+        /// <summary>Readies the phone's part; called again before each new App, as for a new process.</summary>
         public static void Start()
         {
+            SynchronizationContext.SetSynchronizationContext(looper = new Looper());
             if (started) return;
             started = true;
             Device.PlatformServices = new PlatformServices();
@@ -65,6 +69,7 @@ namespace renvaRio.Host
         /// </summary>
         public static void LoadApplication(Application app)
         {
+            looper.Release();
             app.ModalPushed += (s, e) => { Hide(Shown(app, Modals(app).Count - 2)); Appear(app, e.Modal); };
             app.ModalPopped += (s, e) => { ((IPageController)e.Modal).SendDisappearing(); Appear(app, Shown(app, Modals(app).Count - 1)); };
             Watch(app, app.MainPage);
@@ -170,6 +175,30 @@ namespace renvaRio.Host
                 {
                     if (!callback()) timer.Dispose();
                 }, null, interval, interval);
+            }
+        }
+
+        /// <summary>
+        /// The main thread's looper: what the app's constructor starts and posts back (the
+        /// continuations of its awaits) runs once the app is loaded, as on the phone; later posts
+        /// run at once on a pool thread.
+        /// </summary>
+        class Looper : SynchronizationContext
+        {
+            List<(SendOrPostCallback, object)> held = new List<(SendOrPostCallback, object)>();
+
+            public override void Post(SendOrPostCallback d, object state)
+            {
+                lock (this)
+                    if (held != null) { held.Add((d, state)); return; }
+                ThreadPool.QueueUserWorkItem(_ => d(state));
+            }
+
+            public void Release()
+            {
+                List<(SendOrPostCallback, object)> posted;
+                lock (this) { posted = held; held = null; }
+                foreach (var (d, state) in posted) ThreadPool.QueueUserWorkItem(_ => d(state));
             }
         }
 

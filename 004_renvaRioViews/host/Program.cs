@@ -11,8 +11,8 @@ Phone.Start();
 var app = new renvaRio.App();
 Phone.LoadApplication(app);
 // The app's start goes on in the background: the shop's settings, or the alert that the database
-// can't be reached (none after a failed auto-login).
-Phone.WaitFor(() => renvaRio.App.cfgs != null || Phone.Dialogs.Count > 0 || DORVOLIO.Login.ErrMsg.Length > 0, 20000);
+// can't be reached (SqlClient gives up on a closed port after about 15 s).
+Phone.WaitFor(() => renvaRio.App.cfgs != null || Phone.Dialogs.Count > 0, 40000);
 var main = (MainPage)app.MainPage;
 Console.WriteLine("page: " + ((NavigationPage)main.Detail).CurrentPage.GetType().Name);
 var menu = main.Master.FindByName<ListView>("ListViewMenu");
