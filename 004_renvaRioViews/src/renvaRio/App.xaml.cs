@@ -66,14 +66,15 @@ namespace renvaRio
             Console.WriteLine(String.Format("\r\n***初始化1耗时:{0}毫秒", swpub.ElapsedMilliseconds));
             if (SettingsItems.Autologin)
             { 登录(con);
-                    初始化(con);
             }
-            else 初始化(con);
 
             Console.WriteLine(String.Format("\r\n***初始化2耗时:{0}毫秒", swpub.ElapsedMilliseconds));
 
             DependencyService.Register<MockDataStore>();
             MainPage = new MainPage();
+            // Also after a failed auto-login, and only now that MainPage can show its alert: a
+            // connection that has just failed fails again at once, so its await may not wait.
+            初始化(con);
 
             Console.WriteLine(String.Format("\r\n***初始化3耗时:{0}毫秒", swpub.ElapsedMilliseconds));
 
