@@ -56,7 +56,6 @@ namespace renvaRio.Tests
         /// <summary>Starts the app again as a new process does, with the saved settings.</summary>
         public static App Launch()
         {
-            SynchronizationContext.SetSynchronizationContext(null);
             if (tee == null) Console.SetOut(tee = new Tee());
             lock (log) log.Clear();
             Phone.Start();

@@ -98,10 +98,14 @@ namespace renvaRio.Tests
         }
     
         [Fact]
-        public void Rights_follow_the_user_logged_in_also_on_pages_opened_before()
+        public void After_a_failed_auto_login_rights_follow_the_user_logged_in_also_on_pages_opened_before()
         {
-            Start(rights: false);
-            Assert.Equal(new[] { "主页", "商品", "注销", "设置", "工具", "关于" }, MenuTitles);
+            Start(rights: false, password: "9");
+            Assert.Contains("登录", MenuTitles);
+            var config = Menu<ConfigPage>("设置");
+            config.Field<Entry>("密码").Type("1");
+            config.Field<Button>("密码").Click();
+            Wait(() => MenuTitles.SequenceEqual(new[] { "主页", "商品", "注销", "设置", "工具", "关于" }), "the menu of a user without rights");
             Product("6901", "可乐", 3.5);
             var products = Menu<ProductsPage>("商品");
             var add = products.ToolbarItems.Single(t => t.Text.Trim() == "+");
@@ -115,7 +119,7 @@ namespace renvaRio.Tests
             entry.Find<Button>("btnCancel").Click();
 
             Exec("insert into Config (UserID, Password, Sale_Product_Customer, ReportHide) values ('bo', '2', 1, 1)");
-            var config = Menu<ConfigPage>("设置");
+            Menu<ConfigPage>("设置");
             config.Field<Entry>("用户名").Type("bo");
             config.Field<Entry>("密码").Type("2");
             config.Field<Button>("密码").Click();
