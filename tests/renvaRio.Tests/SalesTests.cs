@@ -93,7 +93,7 @@ namespace renvaRio.Tests
             page.Find<Button>("btnPrintA4").Click();
             Wait(() => Exec("select Task from TaskList") as string == "print=" + id, "the A4 print task");
         }
-    
+
         /// <summary>An order of today in service with 2 of the product at 3.50, opened from the order list.</summary>
         static OrderPage OpenOrder(out int id)
         {

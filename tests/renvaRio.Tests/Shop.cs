@@ -120,6 +120,9 @@ namespace renvaRio.Tests
             return (T)Top;
         }
 
+        /// <summary>The button with that text.</summary>
+        public static Button Key(Element page, string text) => All(page).OfType<Button>().First(b => b.Text == text);
+
         public static T Find<T>(this Element page, string name) where T : Element => ((Element)page).FindByName<T>(name)
             ?? throw new InvalidOperationException(name + " not found");
 
@@ -134,13 +137,6 @@ namespace renvaRio.Tests
             ((IVisualElementController)view).SetValueFromRenderer(VisualElement.IsFocusedPropertyKey, true);
             view.Text = text;
             ((IVisualElementController)view).SetValueFromRenderer(VisualElement.IsFocusedPropertyKey, false);
-        }
-
-        public static void Type(this SearchBar bar, string text)
-        {
-            ((IVisualElementController)bar).SetValueFromRenderer(VisualElement.IsFocusedPropertyKey, true);
-            bar.Text = text;
-            ((IVisualElementController)bar).SetValueFromRenderer(VisualElement.IsFocusedPropertyKey, false);
         }
 
         /// <summary>Taps the list's row of that item (ItemTapped, then the selection).</summary>

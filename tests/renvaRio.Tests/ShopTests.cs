@@ -25,13 +25,11 @@ namespace renvaRio.Tests
             string photo = Path.Combine(Path.GetTempPath(), Database + ".jpg");
             File.WriteAllBytes(photo, new byte[] { 0xFF, 0xD8, 0xFF, 0xE0, 1, 2, 3, 0xFF, 0xD9 });
             Environment.SetEnvironmentVariable("RENVARIO_CAMERA_FILE", photo);
-            renvaRio.Host.Phone.Answers.Enqueue("拍照");
-            var logo = profile.Find<View>("UserLogo");
-            ((TapGestureRecognizer)logo.GestureRecognizers[0]).SendTapped(logo);
+            TakePhoto(profile, "UserLogo");
             Wait(() => Exec("select Photo from Config") is byte[] b && b.SequenceEqual(File.ReadAllBytes(photo)), "the photo in Config.Photo");
             Assert.Equal("选择图片 [拍照|或从相册选择]", Dialog("选择图片"));
         }
-    
+
         [Fact]
         public void A6_products_are_found_by_text_and_scan_and_saved_new_and_edited()
         {

@@ -30,7 +30,7 @@ namespace renvaRio.Tests
             Assert.Contains("登录", MenuTitles);
             noServer.Stop();
         }
-    
+
         [Fact]
         public void A2_menu_entries_follow_the_login_and_open_their_pages()
         {
@@ -48,7 +48,7 @@ namespace renvaRio.Tests
             Menu<AboutPage>("关于");
             Assert.Same(Menu<HomePage>("主页"), Detail.RootPage);
         }
-    
+
         [Fact]
         public void A3_settings_are_saved_and_read_back_and_the_page_shows_ip_and_clock()
         {
@@ -61,7 +61,7 @@ namespace renvaRio.Tests
             string time = clock.Text;
             Wait(() => clock.Text != time, "the clock to tick", 3000);
 
-            config.Field<Button>("IP").Click(); // 保存设置 is the button after the fields
+            Key(config, "保存设置").Click();
             var saved = Newtonsoft.Json.Linq.JObject.Parse(File.ReadAllText(Preferences));
             Assert.Equal(("127.0.0.9", true), ((string)saved["PrinterIP"], (bool)saved["ImageSaveToDB"]));
             Launch();
@@ -78,11 +78,11 @@ namespace renvaRio.Tests
 
             var config = Menu<ConfigPage>("设置");
             config.Field<Entry>("密码").Type("9");
-            config.Field<Button>("密码").Click();
+            Key(config, "登录账号").Click();
             Assert.Equal("ERROR: 登录不成功: 用户名或密码错误 [|OK]", Dialog("ERROR"));
             Assert.False(Login.IsAuthenticated);
             config.Field<Entry>("密码").Type("1");
-            config.Field<Button>("密码").Click();
+            Key(config, "登录账号").Click();
             Wait(() => MenuTitles.Contains("注销"), "the menu rebuilt");
             Assert.IsType<HomePage>(Shown<HomePage>());
             Assert.Contains("\"DSPassword\": \"1\"", File.ReadAllText(Preferences));
@@ -96,7 +96,7 @@ namespace renvaRio.Tests
             profile.Find<Button>("btnLogin").Click();
             Wait(() => Login.IsAuthenticated && MenuTitles.Contains("注销"), "the login from the profile page");
         }
-    
+
         [Fact]
         public void After_a_failed_auto_login_rights_follow_the_user_logged_in_also_on_pages_opened_before()
         {
@@ -104,7 +104,7 @@ namespace renvaRio.Tests
             Assert.Contains("登录", MenuTitles);
             var config = Menu<ConfigPage>("设置");
             config.Field<Entry>("密码").Type("1");
-            config.Field<Button>("密码").Click();
+            Key(config, "登录账号").Click();
             Wait(() => MenuTitles.SequenceEqual(new[] { "主页", "商品", "注销", "设置", "工具", "关于" }), "the menu of a user without rights");
             Product("6901", "可乐", 3.5);
             var products = Menu<ProductsPage>("商品");
@@ -122,7 +122,7 @@ namespace renvaRio.Tests
             Menu<ConfigPage>("设置");
             config.Field<Entry>("用户名").Type("bo");
             config.Field<Entry>("密码").Type("2");
-            config.Field<Button>("密码").Click();
+            Key(config, "登录账号").Click();
             Wait(() => MenuTitles.Contains("销售"), "the menu of bo");
             Assert.Same(products, Menu<ProductsPage>("商品"));
             Assert.True(add.IsEnabled);

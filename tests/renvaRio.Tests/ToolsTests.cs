@@ -13,8 +13,6 @@ namespace renvaRio.Tests
 {
     public class ToolsTests
     {
-        static Button Key(Page page, string text) => All(page).OfType<Button>().First(b => b.Text == text);
-
         /// <summary>Taps the table's row with that text.</summary>
         static void Row(Page page, string text)
         {
@@ -69,7 +67,7 @@ namespace renvaRio.Tests
             photo.Find<Button>("CameraButton").Click();
             Wait(() => photo.Find<Image>("PhotoImage").IsVisible, "the photo shown");
         }
-    
+
         /// <summary>Opens the page as a "Hi" message with its type does (the tools page pushes it).</summary>
         static T Open<T>() where T : Page
         {
@@ -121,7 +119,7 @@ namespace renvaRio.Tests
                 swipe.GestureRecognizers.OfType<SwipeGestureRecognizer>().Single(r => r.Direction == d).SendSwiped(swipe, d);
             Assert.Equal((100.0, -100.0), (swipe.Content.TranslationX, swipe.Content.TranslationY));
         }
-    
+
         [Fact]
         public void A14_device_pages_answer_from_the_fingerprint_nfc_signature_chart_and_dialogs()
         {
