@@ -30,7 +30,7 @@ namespace renvaRio.Tests
             var page = Menu<OrdersListPage>("销售");
             var list = page.Find<ListView>("listViewOrdersList");
             var totals = page.Find<ListView>("listViewOrdersListTotal");
-            var row = Shows(list, open);
+            Shows(list, open);
             Assert.Equal(new[] { "Bar Roma", now.ToString("MM/dd/yyyy"), "服务中", "流水 " + open, "销售员 [1]ana", "发票 ", "合计 10.00", "订单 ", "" },
                 list.Texts(list.Rows<Order>(r => true)[0]));
             Assert.Equal(new[] { "合计 10.00", "已收款 0.00", "未付款 10.00" }, totals.Texts(totals.Rows<OrderTotal>(r => r.Count == 1)[0]));
@@ -50,9 +50,10 @@ namespace renvaRio.Tests
             Assert.Equal((other.AddDays(-14), other.AddDays(-15).AddMonths(1)), (page.Find<DatePicker>("date1").Date, page.Find<DatePicker>("date2").Date));
             page.Find<Button>("btnFiter").Click();
             Shows(list, old);
-            page.Find<DatePicker>("date2").Date = now.Date;
+            page.Find<DatePicker>("date1").Date = new DateTime(now.Year, 1, 1);
+            page.Find<DatePicker>("date2").Date = new DateTime(now.Year, 12, 31);
             page.Find<Button>("btnFiter").Click();
-            Shows(list, old, open, paid);
+            Shows(list, other < now ? new[] { old, open, paid } : new[] { open, paid, old });
             totals.Rows<OrderTotal>(r => r[0].合计 == 37);
 
             page.Click("新单");
