@@ -166,7 +166,7 @@ namespace renvaRio.Views
             // footer. The footer and header would otherwise show the old totals.
             await DORVOLIO.Services.销售.商品下单Async(New_OrderID.ToString(), tQty, code, price, "");
             ContextOrder = DORVOLIO.Services.销售.单据合计(New_OrderID.ToString(), ContextOrder);
-            BindingContext = null; // the same Order comes back, so the header rebinds only after a change
+            BindingContext = null; // 单据合计 returns the same Order, and setting it again would not rebind the header
             BindingContext = ContextOrder;
             listViewOrdersListTotal.ItemsSource = await DORVOLIO.Services.报表.单据票脚Async(New_OrderID);           
             await DORVOLIO.Services.销售.FinOrdersAsync(New_OrderID, false);
