@@ -31,6 +31,8 @@ namespace renvaRio.Views
             };
             pickerDates.SelectedIndexChanged += (sender, e) => 
             {
+                // Only the twelve months set the range; the entries after them have no month.
+                if (pickerDates.SelectedIndex > 11) return;
                 var dt = new DateTime(DateTime.Now.Year, pickerDates.SelectedIndex + 1, 1);
                 var dt2 = dt.AddMonths(1).AddDays(-1);
                 date1.Date = dt;

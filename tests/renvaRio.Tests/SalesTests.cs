@@ -48,6 +48,8 @@ namespace renvaRio.Tests
             Shows(list, open, paid);
             page.Find<Picker>("pickerDates").SelectedIndex = other.Month - 1;
             Assert.Equal((other.AddDays(-14), other.AddDays(-15).AddMonths(1)), (page.Find<DatePicker>("date1").Date, page.Find<DatePicker>("date2").Date));
+            page.Find<Picker>("pickerDates").SelectedIndex = 12;
+            Assert.Equal(other.AddDays(-14), page.Find<DatePicker>("date1").Date);
             page.Find<Button>("btnFiter").Click();
             Shows(list, old);
             page.Find<DatePicker>("date1").Date = new DateTime(now.Year, 1, 1);
