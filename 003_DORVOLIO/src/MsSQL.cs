@@ -23,19 +23,26 @@ namespace DORVOLIO
             if (显示SQL) Console.WriteLine(sql);
             try
             {
-                using (var con = new SqlConnection(ConnectionString))
-                using (var cmd = new SqlCommand(sql, con))
-                {
-                    con.Open();
-                    var value = cmd.ExecuteScalar();
-                    return value == null || value == DBNull.Value ? "" : Convert.ToString(value);
-                }
+                return 执行(sql, cmd => { });
             }
             catch (Exception ex)
             {
                 if (抛出异常) throw;
                 Console.WriteLine("SQL错误 : " + ex.Message);
                 return "";
+            }
+        }
+
+        /// <summary>Runs a parameterised batch on the current connection; returns the first value as text.</summary>
+        internal static string 执行(string sql, Action<SqlCommand> 参数)
+        {
+            using (var con = new SqlConnection(ConnectionString))
+            using (var cmd = new SqlCommand(sql, con))
+            {
+                参数(cmd);
+                con.Open();
+                var value = cmd.ExecuteScalar();
+                return value == null || value == DBNull.Value ? "" : Convert.ToString(value);
             }
         }
 

@@ -1,5 +1,4 @@
 using System;
-using System.Data.SqlClient;
 using Newtonsoft.Json.Linq;
 using Xamarin.Essentials;
 
@@ -10,7 +9,7 @@ namespace DORVOLIO
         /// <summary>Writes one line of the sale log for the logged-in employee.</summary>
         public static void Set_log_sale(int OrderID, string 操作, double 数量, string 条码, string 备注)
         {
-            执行(@"insert into LogSale (LogDate, OrderID, EmployeeID, Action, Quantity, BarCode, Remark)
+            MsSQL.执行(@"insert into LogSale (LogDate, OrderID, EmployeeID, Action, Quantity, BarCode, Remark)
 values (GETDATE(), @OrderID, @EmployeeID, @Action, @Quantity, @BarCode, @Remark)",
                 cmd =>
                 {
@@ -31,7 +30,7 @@ values (GETDATE(), @OrderID, @EmployeeID, @Action, @Quantity, @BarCode, @Remark)
         {
             var fjson = new JObject { ["SupplierID"] = Login.Session.SupplierID, ["STEP"] = STEP };
             if (!string.IsNullOrEmpty(UKEY)) fjson["UKEY"] = UKEY;
-            return Convert.ToInt32(执行(@"insert into Orders (OrderDate, CustomerID, EmployeeID, Status, SubTotal, Receivd, Remark, ShipAddress, fjson)
+            return Convert.ToInt32(MsSQL.执行(@"insert into Orders (OrderDate, CustomerID, EmployeeID, Status, SubTotal, Receivd, Remark, ShipAddress, fjson)
 values (GETDATE(), @CustomerID, @EmployeeID, N'服务中', 0, 0, @Remark, @ShipAddress, @fjson) select scope_identity()",
                 cmd =>
                 {
@@ -49,7 +48,7 @@ values (GETDATE(), @CustomerID, @EmployeeID, N'服务中', 0, 0, @Remark, @ShipA
         /// </summary>
         public static void SaveDetailsII(string OrderID, string BarCode, int Quantity, double UnitPrice, string Discount)
         {
-            执行(@"insert into [Order Details] (OrderID, ProductID, BarCode, ProductName, UnitPrice, Quantity, Discount, QuantityPerUnit, PriceBase, Tax)
+            MsSQL.执行(@"insert into [Order Details] (OrderID, ProductID, BarCode, ProductName, UnitPrice, Quantity, Discount, QuantityPerUnit, PriceBase, Tax)
 select top 1 @OrderID, ProductID, BarCode, ProductName, @UnitPrice, @Quantity, isnull(@Discount, isnull(Discount, 0)), isnull(QuantityPerUnit, 1),
  @UnitPrice * @Quantity * (100 - isnull(@Discount, isnull(Discount, 0))) / 100, 0
 from Products where BarCode = @BarCode order by ProductID",
@@ -69,7 +68,7 @@ from Products where BarCode = @BarCode order by ProductID",
         /// </summary>
         public static string FinOrders(int OrderID, bool 结账 = true, bool 全额收款 = true, string 付款类型 = "Cash", string PayMode = "Dinero.", int 小数位 = 2, string 备注 = "", bool 打印 = false)
         {
-            string 合计 = 执行(@"update [Order Details] set PriceBase = UnitPrice * Quantity * (100 - Discount) / 100 where OrderID = @OrderID;
+            string 合计 = MsSQL.执行(@"update [Order Details] set PriceBase = UnitPrice * Quantity * (100 - Discount) / 100 where OrderID = @OrderID;
 update Orders set SubTotal = round((select isnull(sum(PriceBase), 0) from [Order Details] where OrderID = @OrderID), @Digits) where OrderID = @OrderID;
 select SubTotal from Orders where OrderID = @OrderID",
                 cmd =>
@@ -79,7 +78,7 @@ select SubTotal from Orders where OrderID = @OrderID",
                 });
             if (!结账) return $"单号 {OrderID} 合计 {合计}";
 
-            执行(@"update Orders set Status = N'已结账', PayMode = @PayMode,
+            MsSQL.执行(@"update Orders set Status = N'已结账', PayMode = @PayMode,
 Receivd = case when @Full = 1 then SubTotal else Receivd end where OrderID = @OrderID",
                 cmd =>
                 {
@@ -94,24 +93,11 @@ Receivd = case when @Full = 1 then SubTotal else Receivd end where OrderID = @Or
         /// <summary>Replaces the order's remark. The callers pass "" for the last two arguments.</summary>
         public static void ReplaceRemark(string OrderID, string 备注, string 备用1 = "", string 备用2 = "")
         {
-            执行("update Orders set Remark = @Remark where OrderID = @OrderID", cmd =>
+            MsSQL.执行("update Orders set Remark = @Remark where OrderID = @OrderID", cmd =>
             {
                 cmd.Parameters.AddWithValue("@OrderID", Convert.ToInt32(OrderID));
                 cmd.Parameters.AddWithValue("@Remark", 备注 ?? "");
             });
-        }
-
-        /// <summary>Runs a parameterised batch on the current connection; returns the first value as text.</summary>
-        internal static string 执行(string sql, Action<SqlCommand> 参数)
-        {
-            using (var con = new SqlConnection(MsSQL.ConnectionString))
-            using (var cmd = new SqlCommand(sql, con))
-            {
-                参数(cmd);
-                con.Open();
-                var value = cmd.ExecuteScalar();
-                return value == null || value == DBNull.Value ? "" : Convert.ToString(value);
-            }
         }
     }
 }

@@ -18,7 +18,7 @@ namespace DORVOLIO.Services
             public static async Task<string> 更新Async(Stream 照片, int EmployeeID)
             {
                 var bytes = 转换.StreamToBytes(照片);
-                return await Task.Run(() => Orders.执行("update Config set Photo = @Photo where EmployeeID = @EmployeeID", cmd =>
+                return await Task.Run(() => MsSQL.执行("update Config set Photo = @Photo where EmployeeID = @EmployeeID", cmd =>
                 {
                     cmd.Parameters.Add("@Photo", System.Data.SqlDbType.VarBinary, -1).Value = bytes;
                     cmd.Parameters.AddWithValue("@EmployeeID", EmployeeID);

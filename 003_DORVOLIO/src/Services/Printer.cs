@@ -51,7 +51,7 @@ from [Order Details] where OrderID = @OrderID order by ID", con))
         /// <summary>Leaves the task "print=OrderID" that the print server takes.</summary>
         public static async Task<string> PrintA4Async(int OrderID)
         {
-            return await Task.Run(() => Orders.执行("insert into TaskList (Task) values (@Task)",
+            return await Task.Run(() => MsSQL.执行("insert into TaskList (Task) values (@Task)",
                 cmd => cmd.Parameters.AddWithValue("@Task", "print=" + OrderID)));
         }
 
