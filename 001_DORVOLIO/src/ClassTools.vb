@@ -383,7 +383,7 @@ Public Class ClassTools
     End Function
 
     ''' <summary>
-    ''' Same steps as Calc_pricein but compares the raw difference. Negative values floor downward:
+    ''' Same steps as Calc_pricein, comparing the difference cut to two decimals. Negative values floor downward:
     ''' -1.23 gives -2 + 0.7 + 0.05 = -1.25.
     ''' </summary>
     Public Shared Function Calc_aus(ByVal i64RoundingValue As Double) As Double
@@ -397,9 +397,9 @@ Public Class ClassTools
         intrestH = i64RoundingValue - intRH
         intrestP = Math.Floor(intrestH * 10) / 10
         bPostfix = intrestH - intrestP
-        If bPostfix >= 0.08 Then
+        If FormatNumber(bPostfix, 2, TriState.False, TriState.False, TriState.False) >= 0.08 Then
             bPostfix = 0.1
-        ElseIf bPostfix >= 0.03 Then
+        ElseIf FormatNumber(bPostfix, 2, TriState.False, TriState.False, TriState.False) >= 0.03 Then
             bPostfix = 0.05
         Else
             bPostfix = 0.0

@@ -6,7 +6,7 @@ Public Class ToolsTests
     <Fact>
     Public Sub B5_PricesRoundToFiveCentSteps()
         Assert.Equal({12.4, 1.4, 12.35, 12.35, 12.3, 0}, {12.38, 1.38, 12.37, 12.33, 12.32, 0}.Select(Function(v) Math.Round(ClassTools.Calc_pricein(v), 6)))
-        Assert.Equal({12.4, 12.35, 12.3, -1.25}, {12.38, 12.37, 12.32, -1.23}.Select(Function(v) Math.Round(ClassTools.Calc_aus(v), 6)))
+        Assert.Equal({12.4, 12.35, 12.3, -1.25, 0.2, 1.15, 2.1}, {12.38, 12.37, 12.32, -1.23, 0.18, 1.13, 2.08}.Select(Function(v) Math.Round(ClassTools.Calc_aus(v), 6)))
     End Sub
 
     <Fact>
