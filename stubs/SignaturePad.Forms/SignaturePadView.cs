@@ -1,7 +1,8 @@
 // Stand-in for the Xamarin.Controls.SignaturePad.Forms package, which no registry here serves: no
 // touch renderer is rebuilt, so the strokes are the ones the person running the host (or its code)
-// adds to Strokes, each a list of points in the pad's coordinates. GetImageStreamAsync answers
-// null while the pad is blank, else a PNG of the strokes drawn in StrokeColor and StrokeWidth.
+// sets on Strokes, each a list of points in the pad's coordinates; Strokes hands out a copy of the
+// strokes drawn now. GetImageStreamAsync answers null while the pad is blank, else a PNG of the
+// strokes drawn in StrokeColor and StrokeWidth.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -38,14 +39,20 @@ namespace SignaturePad.Forms
             set => SetValue(StrokeWidthProperty, value);
         }
 
-        public List<List<Point>> Strokes { get; } = new List<List<Point>>();
+        List<List<Point>> strokes = new List<List<Point>>();
+
+        public IEnumerable<IEnumerable<Point>> Strokes
+        {
+            get => strokes.Select(s => s.ToList()).ToList();
+            set => strokes = (value ?? Enumerable.Empty<IEnumerable<Point>>()).Where(s => s != null).Select(s => s.ToList()).ToList();
+        }
 
         // crop: the image covers only the strokes, else the whole pad.
         // transparent: the background is left transparent, else filled with BackgroundColor (white
         // when none is set).
         public Task<Stream> GetImageStreamAsync(SignatureImageFormat format, bool crop, bool transparent)
         {
-            var points = Strokes.Where(s => s != null).SelectMany(s => s).ToList();
+            var points = strokes.SelectMany(s => s).ToList();
             if (points.Count == 0)
                 return Task.FromResult<Stream>(null);
 
@@ -70,7 +77,7 @@ namespace SignaturePad.Forms
             if (!transparent)
                 Fill(pixels, BackgroundColor == Color.Default ? Color.White : BackgroundColor);
             var ink = Rgba(StrokeColor);
-            foreach (var stroke in Strokes.Where(s => s != null && s.Count > 0))
+            foreach (var stroke in strokes.Where(s => s.Count > 0))
             {
                 Stamp(pixels, width, height, stroke[0].X - left, stroke[0].Y - top, half, ink);
                 for (var i = 1; i < stroke.Count; i++)

@@ -137,9 +137,16 @@ namespace renvaRio.Tests
             Assert.Equal("OnMessageReceived.hola", nfc.Find<Label>("lblStatus2").Text);
 
             var pad = Open<SignaturePadPage>();
-            pad.Find<SignaturePad.Forms.SignaturePadView>("signatureView").Strokes.Add(new System.Collections.Generic.List<Point> { new Point(10, 10), new Point(60, 30) });
+            var signature = pad.Find<SignaturePad.Forms.SignaturePadView>("signatureView");
+            byte[] Image() { var png = new MemoryStream(); signature.GetImageStreamAsync(SignaturePad.Forms.SignatureImageFormat.Png, true, true).Result.CopyTo(png); return png.ToArray(); }
+            signature.Strokes = new[] { new[] { new Point(10, 10), new Point(60, 30) }, new[] { new Point(20, 40), new Point(70, 45) } };
+            var drawn = Image();
             Key(pad, "获取").Click();
             Wait(() => Log.Contains("签名长度") && !Log.Contains("签名长度0"), "the signature's image");
+            signature.Strokes = new[] { new[] { new Point(5, 80), new Point(90, 5) } };
+            Assert.NotEqual(drawn, Image());
+            Key(pad, "恢复").Click();
+            Assert.Equal(drawn, Image());
 
             var charts = Open<MicrochartsPage>();
             var chart = charts.Find<Microcharts.Forms.ChartView>("chartView");

@@ -1,4 +1,5 @@
 using System;
+using System.Collections.Generic;
 using System.IO;
 using SignaturePad.Forms;
 using Xamarin.Forms;
@@ -27,6 +28,7 @@ namespace renvaRio.Views.Functions
 
         private void Button2_Clicked(object sender, EventArgs e)
         {
+            signatureView.Strokes = (IEnumerable<IEnumerable<Point>>)strokes;
         }
     }
 }
