@@ -1,6 +1,7 @@
 using DORVOLIO.Models;
 using DORVOLIO.Services;
 using System;
+using System.Globalization;
 using System.Linq;
 using Xunit;
 
@@ -12,6 +13,7 @@ namespace DORVOLIO.Core.Tests
         public void Product_is_added_updated_and_found_by_text()
         {
             Db.New();
+            CultureInfo.CurrentCulture = new CultureInfo("it-IT");
             string id = 商品.添加或更新(new Products { 条码 = "8001", 编号 = "V1", 商品 = "Vino Rosso", 价格 = 3.5, QuantityPerUnit = 6 });
             Assert.Equal("Vino Rosso", 商品.查询("rosso", false).Single().商品);
 
@@ -40,6 +42,7 @@ namespace DORVOLIO.Core.Tests
             string con = Db.New();
             Db.User("ana", "1", true);
             Assert.True(Login.ChkLoginOneUser("ana", "1", con));
+            CultureInfo.CurrentCulture = new CultureInfo("it-IT");
             Db.Product("111", "Agua", 1.5, 6);
             var order = 销售.新建单据();
             Assert.Equal("服务中", order.状态);
@@ -47,12 +50,12 @@ namespace DORVOLIO.Core.Tests
 
             销售.商品下单(id, 6, "111", 1.5);
             销售.商品下单(id, 12, "111", 1.5);
-            销售.商品下单(id, 3, "111", 2.0);
+            销售.商品下单(id, 3, "111", 2.0, "50");
             var lines = 销售.查询商品("", order.OrderID, true, false);
             Assert.Equal(new[] { (12f, 1.5), (3f, 2.0) }, lines.Select(l => (l.数量, l.价格)).OrderBy(l => l.Item2));
             var foot = 报表.单据票脚(order.OrderID).Single();
-            Assert.Equal((24.0, 15f, 2.5f), (foot.合计, foot.数量, foot.包数量));
-            Assert.Equal(24, 销售.单据合计(id, order).合计);
+            Assert.Equal((21.0, 15f, 2.5f), (foot.合计, foot.数量, foot.包数量));
+            Assert.Equal(21, 销售.单据合计(id, order).合计);
 
             销售.商品下单(id, 0, "111", 2.0);
             Assert.Equal(18, 报表.单据票脚(order.OrderID).Single().合计);
@@ -95,7 +98,7 @@ namespace DORVOLIO.Core.Tests
             Db.Exec("insert into [Order Details] (OrderID, ProductID, BarCode, UnitPrice, Quantity) values (1, 1, '111', 1.5, 2), (1, 2, '222', 1, 5), (2, 1, '111', 1.5, 9)");
 
             var top = 报表.销售排行(DateTime.Today, DateTime.Today);
-            Assert.Equal(new[] { ("Pan", 5.0), ("Agua", 2.0) }, top.Select(t => (t.商品, t.销售量)));
+            Assert.Equal(new[] { ("Pan", 5.0, 5.0), ("Agua", 2.0, 3.0) }, top.Select(t => (t.商品, t.销售量, t.金额)));
         }
 
         [Fact]

@@ -56,7 +56,7 @@ isnull(sum(Quantity/QuantityPerUnit),0) AS 包数量
 FROM      [Order Details] 
 ";
 
-        private static string 销售排行表 = @"SELECT  Products.BarCode as 条码 ,Products.ProductName as 商品, cast(SUM([Order Details].Quantity) as int) AS 销售量 , SUM(Orders.Subtotal) AS 金额
+        private static string 销售排行表 = @"SELECT  Products.BarCode as 条码 ,Products.ProductName as 商品, cast(SUM([Order Details].Quantity) as int) AS 销售量 , SUM([Order Details].UnitPrice*[Order Details].Quantity*(100-[Order Details].Discount)/100) AS 金额
             FROM Orders INNER JOIN 
                      [Order Details] ON Orders.OrderID = [Order Details].OrderID LEFT OUTER JOIN
                      Products ON[Order Details].ProductID = Products.ProductID 
