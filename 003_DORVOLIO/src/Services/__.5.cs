@@ -38,9 +38,9 @@ namespace DORVOLIO.Services
                         FacturaID = dtRow["FacturaID"].ToString(),
                         AlbaranID = dtRow["AlbaranID"].ToString(),
                         状态 = dtRow["状态"].ToString(),
-                        合计 = dtRow["合计"] == null ? 0.00 : Convert.ToDouble(dtRow["合计"].ToString()),
-                        已收款 = dtRow["已收款"] == null ? 0.00 : Convert.ToDouble(dtRow["已收款"].ToString()),
-                        未付款 = dtRow["未付款"] == null ? 0.00 : Convert.ToDouble(dtRow["未付款"].ToString()),
+                        合计 = dtRow["合计"] is DBNull ? 0.00 : Convert.ToDouble(dtRow["合计"].ToString()),
+                        已收款 = dtRow["已收款"] is DBNull ? 0.00 : Convert.ToDouble(dtRow["已收款"].ToString()),
+                        未付款 = dtRow["未付款"] is DBNull ? 0.00 : Convert.ToDouble(dtRow["未付款"].ToString()),
                         备注 = dtRow["备注"].ToString(),
                         开单机器 = dtRow["开单机器"].ToString(),
                         销售员ID = dtRow["销售员ID"].ToString(),
@@ -270,19 +270,20 @@ ORDER BY derivedtbl_1.Quantity desc,DATALENGTH(Products.UserCode),Products.UserC
         {
             string orderId = SqlNumber(SQL_OrderID);
             string barCode = SqlText(SQL_BarCode);
+            string unitPrice = SQL_UnitPrice.ToString(System.Globalization.CultureInfo.InvariantCulture);
 
-            if (MsSQL.SQL_quiry1($@"Select  sum(Quantity) As QuantityTotal  FROM [Order Details] where OrderID={orderId} And  BarCode = N'{barCode}' and UnitPrice={SQL_UnitPrice}",true).Length > 0)
+            if (MsSQL.SQL_quiry1($@"Select  sum(Quantity) As QuantityTotal  FROM [Order Details] where OrderID={orderId} And  BarCode = N'{barCode}' and UnitPrice={unitPrice}",true).Length > 0)
             {
                 //更新购物车中产品
                 if (SQL_Quantity == 0)
                 {
-                    MsSQL.SQL_quiry1($@"delete from [Order Details] where OrderID={orderId} and BarCode=N'{barCode}' and UnitPrice={SQL_UnitPrice}");
+                    MsSQL.SQL_quiry1($@"delete from [Order Details] where OrderID={orderId} and BarCode=N'{barCode}' and UnitPrice={unitPrice}");
                 }
                 else
                 {
-                    MsSQL.SQL_quiry1($@"UPDATE [Order Details] SET Quantity={SQL_Quantity} WHERE BarCode=N'{barCode}' and OrderID={orderId} and UnitPrice={SQL_UnitPrice};delete  from [Order Details] where ID not in ( 
-                        select max(ID) from[Order Details] where OrderID = {orderId} And BarCode = N'{barCode}' and UnitPrice = {SQL_UnitPrice}
-                        ) and OrderID = {orderId} And BarCode = N'{barCode}' and UnitPrice = {SQL_UnitPrice}");
+                    MsSQL.SQL_quiry1($@"UPDATE [Order Details] SET Quantity={SQL_Quantity} WHERE BarCode=N'{barCode}' and OrderID={orderId} and UnitPrice={unitPrice};delete  from [Order Details] where ID not in ( 
+                        select max(ID) from[Order Details] where OrderID = {orderId} And BarCode = N'{barCode}' and UnitPrice = {unitPrice}
+                        ) and OrderID = {orderId} And BarCode = N'{barCode}' and UnitPrice = {unitPrice}");
                 }
             }
             else
@@ -301,7 +302,7 @@ ORDER BY derivedtbl_1.Quantity desc,DATALENGTH(Products.UserCode),Products.UserC
 
         public static Order 单据合计(string SQL_OrderID, Order OrderInfo)
         {
-            var aa = MsSQL.SQL_quiry1($@"SELECT   sum(UnitPrice* Quantity)  FROM [Order Details] where OrderID=" + SqlNumber(SQL_OrderID));
+            var aa = MsSQL.SQL_quiry1($@"SELECT   sum(UnitPrice* Quantity*(100-Discount)/100)  FROM [Order Details] where OrderID=" + SqlNumber(SQL_OrderID));
 
             if (aa.IsNumeric())
             {

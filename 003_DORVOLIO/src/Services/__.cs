@@ -111,7 +111,7 @@ ORDER BY DATALENGTH(Products.UserCode),Products.UserCode", 指定格式.商品�
             if (商品.ID!=0)
             {
                 修改数据 = MsSQL.SQL_quiry1(
-                     string.Format(@"update products set 
+                     string.Format(System.Globalization.CultureInfo.InvariantCulture, @"update products set 
 BarCode=N'{0}', 
 UserCode=N'{1}', 
 ProductName=N'{2}',
@@ -148,7 +148,7 @@ Where ProductID={14}",
             }
             else
             {
-                修改数据 = MsSQL.SQL_quiry1(string.Format(@"insert into products  
+                修改数据 = MsSQL.SQL_quiry1(string.Format(System.Globalization.CultureInfo.InvariantCulture, @"insert into products  
            (BarCode,UserCode,ProductName,
             UnitPrice,UnitPrice2,UnitPrice3,UnitPrice4,UnitPrice5,
             Discount,ProductName3,QuantityPerUnit,QuantityPerUnit2nd,CategoryID,MarketingNO,Picture 
