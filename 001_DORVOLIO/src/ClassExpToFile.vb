@@ -778,8 +778,9 @@ Public Class ClassExpToFile
             Dim FormatoTrasmissione As String = "FPR12"
             Dim 公司PaeseRegime As String = "RF01"
 
-            ' These values stay in use if the customer query finds no row or throws, because its
-            ' Catch is empty.
+            ' These are only starting values: when the customer query finds no row or throws, the
+            ' export stops below.
+            Dim 客户已读 As Boolean = False
             Dim 客户姓名 As String = "ESEMPIO S.R.L."
             Dim 客户税号 As String = "00000000000"
             Dim 客户税号2 As String = ""
@@ -807,6 +808,7 @@ Public Class ClassExpToFile
                 Dim item As New Newtonsoft.Json.Linq.JObject
 
                 While (jsonMyDataReader.Read())
+                    客户已读 = True
                     客户姓名 = jsonMyDataReader("CompanyName").ToString
                     客户税号 = jsonMyDataReader("TaxNumber").ToString
                     客户税号2 = jsonMyDataReader("TaxNumber2").ToString
@@ -822,6 +824,10 @@ Public Class ClassExpToFile
                 Conn5.Close()
             Catch
             End Try
+            If Not 客户已读 Then
+                MsgBox("导出XML出现错误： 找不到单据的客户资料,请检查资料并更正！", MsgBoxStyle.Exclamation, "导出XML 流水号：" & OrderID & " 发票号 ：" & 交换编号)
+                Return ""
+            End If
 
             If 客户国家编号.Length = 0 Then 客户国家编号 = "IT"
 
@@ -1033,12 +1039,12 @@ Public Class ClassExpToFile
 
             Dim s4S As String = s3 & s4 & s3_1
             Dim s6S As String = s6 & s7 & s6_1
-            Dim s2S As String = s2 & s4S & bodyXmlStr & s6S & s2_2
+            ' Ampersands in the concatenated text are escaped so LoadXml can parse it; the body
+            ' from WriteXml is escaped already. Full-width commas become ASCII commas.
+            Dim s2S As String = (s2 & s4S).Replace("&", "&amp;") & bodyXmlStr & s6S & s2_2
             temp = s0_2
-            stemp = s0 & s1End & s2S & temp
-            ' Ampersands left in the concatenated text are escaped so LoadXml can parse it.
-            ' Full-width commas become ASCII commas.
-            stemp = stemp.Replace("&", "&amp;").Replace("，", ",")
+            stemp = (s0 & s1End).Replace("&", "&amp;") & s2S & temp
+            stemp = stemp.Replace("，", ",")
             Dim doc As New XmlDocument()
             ' With no resolver, loading fetches no external DTDs or entities.
             doc.XmlResolver = Nothing

@@ -28,14 +28,14 @@ Public Class DatabaseTests
         Assert.Equal("840001" & vbTab & "Pan" & vbTab & "12" & vbTab & vbLf & "840002" & vbTab & vbTab & "3.5" & vbTab & vbLf, File.ReadAllText(target & ".txt"))
     End Sub
 
-    Private Shared ReadOnly Company As String() = {"Mia Srl", "01234567890", "", "Via Po 1", "00100", "Roma", "RM", "IT", "06123456", "info@mia.it", "", ""}
+    Private Shared ReadOnly Company As String() = {"Mia & Figli Srl", "01234567890", "", "Via Po 1", "00100", "Roma", "RM", "IT", "06123456", "info@mia.it", "", ""}
 
     ''' <summary>An order of two lines (one with 10% discount) for a customer with the given province, second tax number and SDI code.</summary>
     Private Shared Function StoreOrder(cs As String, region As String, Optional taxNumber2 As String = "", Optional sdi As String = "abc1234") As String
         Exec(cs, "insert into Customers (CompanyName, TaxNumber, TaxNumber2, TaxNumberAtt, Address, PostalCode, City, Region, Country) " &
                  "values (N'Bar Sole', N'09876543210', N'" & taxNumber2 & "', N'" & sdi & "', N'Via Lago 2', N'20100', N'Milano', N'" & region & "', N'it')")
         Exec(cs, "insert into Orders (OrderDate, CustomerID, FacturaID, SubTotal, PayMode) values ('2025-03-04', 1, N'F7', 32.00, N'VISA.')")
-        Exec(cs, "insert into [Order Details] (OrderID, ProductName, Quantity, PriceBase, Discount, Tax) values (1, N'Pane 面包', 1, 18, 10, 0.1), (1, N'Vino', 3, 10, 0, 0.22)")
+        Exec(cs, "insert into [Order Details] (OrderID, ProductName, Quantity, PriceBase, Discount, Tax) values (1, N'Pane 面包', 1, 18, 10, 0.1), (1, N'Vino & Co', 3, 10, 0, 0.22)")
         Return "1"
     End Function
 
@@ -48,14 +48,14 @@ Public Class DatabaseTests
         Dim doc As New XmlDocument()
         doc.Load(file)
         Dim text = Function(xpath As String) doc.SelectSingleNode(xpath).InnerText
-        Assert.Equal({"ABC1234", "Mia Srl", "09876543210", "MI", "IT"},
+        Assert.Equal({"ABC1234", "Mia & Figli Srl", "09876543210", "MI", "IT"},
                      {text("//CodiceDestinatario"), text("//CedentePrestatore//Denominazione"), text("//CessionarioCommittente//IdCodice"),
                       text("//CessionarioCommittente//Provincia"), text("//CessionarioCommittente//Nazione")})
         Assert.Equal({"2025-03-04", "F7", "32.00"}, {text("//DatiGeneraliDocumento/Data"), text("//DatiGeneraliDocumento/Numero"), text("//ImportoTotaleDocumento")})
         Dim lines = doc.SelectNodes("//DettaglioLinee").Cast(Of XmlNode)().Select(
             Function(l) String.Join(";", l.ChildNodes.Cast(Of XmlNode)().Select(Function(n) n.Name & "=" & n.InnerText)))
         Assert.Equal({"NumeroLinea=1;Descrizione=Pane ;Quantita=1.00;PrezzoUnitario=20.00;ScontoMaggiorazione=SC10.00;PrezzoTotale=18.00;AliquotaIVA=10.00",
-                      "NumeroLinea=2;Descrizione=Vino;Quantita=3.00;PrezzoUnitario=3.33;PrezzoTotale=9.99;AliquotaIVA=22.00"}, lines)
+                      "NumeroLinea=2;Descrizione=Vino & Co;Quantita=3.00;PrezzoUnitario=3.33;PrezzoTotale=9.99;AliquotaIVA=22.00"}, lines)
         Assert.Equal({"10.00 18.00 1.80", "22.00 9.99 2.20"},
                      doc.SelectNodes("//DatiRiepilogo").Cast(Of XmlNode)().Select(Function(n) n("AliquotaIVA").InnerText & " " & n("ImponibileImporto").InnerText & " " & n("Imposta").InnerText).OrderBy(Function(s) s))
         Assert.Equal({"TP02", "MP02", "2025-03-04", "32.00"},
@@ -63,6 +63,11 @@ Public Class DatabaseTests
         ' Forced two-decimal tax: the amount due is rebuilt from the rounded totals per rate.
         doc.Load(ClassExpToFile.意大利导出XML("1", cs, True, Company))
         Assert.Equal({"31.99", "31.99"}, {text("//ImportoTotaleDocumento"), text("//ImportoPagamento")})
+        ' An order whose customer is gone is refused, not invoiced to a made-up customer.
+        Exec(cs, "update Orders set CustomerID = 2")
+        boxes = Answering(Sub() file = ClassExpToFile.意大利导出XML("1", cs, False, Company))
+        Assert.Equal("", file)
+        Assert.Contains("客户资料", boxes.Single())
     End Sub
 
     <Theory>
