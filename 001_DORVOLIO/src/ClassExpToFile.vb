@@ -88,9 +88,9 @@ Public Class ClassExpToFile
                     End If
 
                     ' ExpExcel2007 returns a path or text starting with Err0:, Err: or Err1:, so
-                    ' any result containing "Err" is treated as a failure.
+                    ' a result starting with "Err" is treated as a failure.
                     If slientdata.Length > 0 Then
-                        If slientdata.IndexOf("Err") <> -1 Then
+                        If slientdata.StartsWith("Err") Then
                             MsgBox("导出Excel文件出错。请联系 +34 000000000。 CODE：" & slientdata)
                             Return ""
                         End If
@@ -162,6 +162,8 @@ Public Class ClassExpToFile
                 For i = 0 To DataGridViewEXP.Columns.Count - 1
                     If DataGridViewEXP.Columns(i).Visible Then
                         Dim clsval As String = IIf(DataGridViewEXP(i, j).Value Is System.DBNull.Value, " ", DataGridViewEXP(i, j).Value).ToString
+                        ' A value holding a comma, quote or line break is quoted, its quotes doubled, so it stays one field.
+                        If clsval.IndexOfAny(("," & """" & vbCrLf).ToCharArray) <> -1 Then clsval = """" & clsval.Replace("""", """""") & """"
                         sw.Write(clsval & ",")
                     End If
                 Next
@@ -189,6 +191,9 @@ Public Class ClassExpToFile
                 fullFileName = "ds"
                 fullFileName = String.Format("{0}\ds_{1}.xlsx", My.Computer.FileSystem.SpecialDirectories.Desktop & "\EXP_PDF\", Now.Ticks.ToString())
             End If
+            ' The provider cannot delete rows from a sheet, so a workbook chosen to be replaced is
+            ' removed first and written anew.
+            If File.Exists(fullFileName) Then File.Delete(fullFileName)
 
             'Excel 8.0 是excel2003版  
             'Excel 12.0是excel2007版
@@ -211,9 +216,8 @@ Public Class ClassExpToFile
                     sqlInsert = sqlInsert.TrimEnd(New Char() {","})
 
                     Dim objCmd As New OleDb.OleDbCommand(sqlCreate, conn)
-                    ' DELETE succeeds only when the sheet already exists and clears its rows.
-                    ' Otherwise it throws and the sheet is created instead. Both paths leave a
-                    ' Sheet1 with the header row from HDR=YES.
+                    ' The file is new here, so DELETE throws and the sheet is created, with the
+                    ' header row from HDR=YES.
                     Try
                         Dim sQuery As String = "DELETE FROM [Sheet1$];"
                         objCmd.CommandText = sQuery
@@ -491,7 +495,7 @@ Public Class ClassExpToFile
                     For i = 0 To DataGridViewEXP1.Columns.Count - 1
                         If DataGridViewEXP1.Columns(i).Visible Then
                             Dim clsval As String = IIf(DataGridViewEXP1(i, j).Value Is System.DBNull.Value, " ", DataGridViewEXP1(i, j).Value)
-                            sw.Write("<td>" & clsval & "</td>")
+                            sw.Write("<td>" & Net.WebUtility.HtmlEncode(clsval) & "</td>")
                         End If
                     Next
                     sw.Write("</tr>")
@@ -517,7 +521,7 @@ Public Class ClassExpToFile
                 For i = 0 To DataGridViewEXP.Columns.Count - 1
                     If DataGridViewEXP.Columns(i).Visible Then
                         Dim clsval As String = IIf(DataGridViewEXP(i, j).Value Is System.DBNull.Value, " ", DataGridViewEXP(i, j).Value)
-                        sw.Write("<td>" & clsval & "</td>")
+                        sw.Write("<td>" & Net.WebUtility.HtmlEncode(clsval) & "</td>")
                     End If
                 Next
                 sw.Write("</tr>")
@@ -599,7 +603,7 @@ Public Class ClassExpToFile
                     For i = 0 To DataGridViewEXP1.Columns.Count - 1
                         If DataGridViewEXP1.Columns(i).Visible Then
                             Dim clsval As String = IIf(DataGridViewEXP1(i, j).Value Is System.DBNull.Value, " ", DataGridViewEXP1(i, j).Value)
-                            sw.Write("<td>" & clsval & "</td>")
+                            sw.Write("<td>" & Net.WebUtility.HtmlEncode(clsval) & "</td>")
                         End If
                     Next
                     sw.Write("</tr>")
@@ -625,7 +629,7 @@ Public Class ClassExpToFile
                 For i = 0 To DataGridViewEXP.Columns.Count - 1
                     If DataGridViewEXP.Columns(i).Visible Then
                         Dim clsval As String = IIf(DataGridViewEXP(i, j).Value Is System.DBNull.Value, " ", DataGridViewEXP(i, j).Value)
-                        sw.Write("<td>" & clsval & "</td>")
+                        sw.Write("<td>" & Net.WebUtility.HtmlEncode(clsval) & "</td>")
                     End If
                 Next
                 sw.Write("</tr>")
@@ -709,6 +713,8 @@ Public Class ClassExpToFile
                                 Case Else
                                     fieldtype = DbType.Object
                             End Select
+                            ' In a .csv a value holding a comma, quote or line break is quoted, its quotes doubled.
+                            If csv AndAlso (fieldvalue & "").IndexOfAny(("," & """" & vbCrLf).ToCharArray) <> -1 Then fieldvalue = """" & (fieldvalue & "").Replace("""", """""") & """"
                             sb.Append(fieldvalue & IIf(csv, ",", vbTab))
                         Catch ex As Exception
                         End Try
@@ -730,7 +736,7 @@ Public Class ClassExpToFile
             MsgBox("ok")
 
         Catch ex As Exception
-
+            MsgBox(ex.Message)
         End Try
 
     End Sub

@@ -19,13 +19,13 @@ Public Class DatabaseTests
     <Fact>
     Public Sub B3_Sql2csvWritesTheRows()
         Dim cs = NewDatabase(), target = Path.Combine(Desktop, Guid.NewGuid().ToString("N"))
-        Exec(cs, "insert into Products (BarCode, ProductName, UnitsInStock) values (N'840001', N'Pan', 12), (N'840002', NULL, 3.5)")
+        Exec(cs, "insert into Products (BarCode, ProductName, UnitsInStock) values (N'840001', N'Pan, 1kg', 12), (N'840002', NULL, 3.5)")
         Dim query = "select BarCode, ProductName, UnitsInStock from Products order by ProductID"
         Dim boxes = Answering(Sub() ClassExpToFile.Sql2csv(query, target & ".csv", cs, True, True))
-        Assert.Equal("'840001,'Pan,12," & vbLf & "'840002,',3.5," & vbLf, File.ReadAllText(target & ".csv"))
+        Assert.Equal("'840001,""'Pan, 1kg"",12," & vbLf & "'840002,',3.5," & vbLf, File.ReadAllText(target & ".csv"))
         Assert.Equal("ok", boxes.Single().Split("|"c)(1))
         Answering(Sub() ClassExpToFile.Sql2csv(query, target & ".txt", cs, False, False))
-        Assert.Equal("840001" & vbTab & "Pan" & vbTab & "12" & vbTab & vbLf & "840002" & vbTab & vbTab & "3.5" & vbTab & vbLf, File.ReadAllText(target & ".txt"))
+        Assert.Equal("840001" & vbTab & "Pan, 1kg" & vbTab & "12" & vbTab & vbLf & "840002" & vbTab & vbTab & "3.5" & vbTab & vbLf, File.ReadAllText(target & ".txt"))
     End Sub
 
     Private Shared ReadOnly Company As String() = {"Mia & Figli Srl", "01234567890", "", "Via Po 1", "00100", "Roma", "RM", "IT", "06123456", "info@mia.it", "", ""}

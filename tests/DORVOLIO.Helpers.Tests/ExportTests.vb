@@ -36,15 +36,17 @@ Public Class ExportTests
     <Fact>
     Public Sub B1_CsvThroughTheSaveDialog()
         Dim target = Path.Combine(Desktop, Guid.NewGuid().ToString("N") & ".csv")
+        Dim t = Orders()
+        t.Rows.Add(9, "Pan, ""1 kg""")
         Dim boxes = Answering(
             Sub()
                 Try
-                    ClassExpToFile.ExpExcel(False, False, "", Grid(Orders()), "orders", 1)
+                    ClassExpToFile.ExpExcel(False, False, "", Grid(t), "orders", 1)
                 Catch ex As ComponentModel.Win32Exception
                     ' Last the folder is opened: Mono here has no program for that and throws.
                 End Try
             End Sub, target)
-        Assert.Equal("OrderID,CompanyName," & vbCrLf & "7,Acme," & vbLf & "8, ," & vbLf, File.ReadAllText(target))
+        Assert.Equal("OrderID,CompanyName," & vbCrLf & "7,Acme," & vbLf & "8, ," & vbLf & "9,""Pan, """"1 kg""""""," & vbLf, File.ReadAllText(target))
         Assert.Equal({"CysaLia|数据导出成功！"}, boxes)
     End Sub
 
