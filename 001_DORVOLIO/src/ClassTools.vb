@@ -154,6 +154,8 @@ Public Class ClassTools
             .Credentials = New System.Net.NetworkCredential("sender@mailhost.example", "YOUR_SMTP_PASSWORD")
             .Host = "mail.mailhost.example"
             .Port = 25
+            ' STARTTLS on the same port, so the login is not sent in clear text.
+            .EnableSsl = True
         End With
 
         Try
@@ -164,6 +166,9 @@ Public Class ClassTools
         Catch ex As Exception
             MsgBox(ex.Message)
             Return False
+        Finally
+            mail.Dispose()
+            client.Dispose()
         End Try
     End Function
 
@@ -249,8 +254,9 @@ Public Class ClassTools
         Prog.Visible = True
         Dim HttpReq As Net.HttpWebRequest = Net.HttpWebRequest.Create(URL)
         Dim HttpResp As Net.HttpWebResponse = HttpReq.GetResponse()
+        ' ContentLength is -1 when the server sends no length; the bar then stays empty.
         Dim size As Long = HttpResp.ContentLength
-        Prog.Maximum = CInt(size)
+        Prog.Maximum = CInt(Math.Max(size, 0))
         Const BufferSize = 1024
         '下载文件
         Dim HttpStream As IO.Stream = HttpResp.GetResponseStream()
@@ -266,7 +272,7 @@ Public Class ClassTools
             Application.DoEvents()
             FileStream.Write(Buffer, 0, BytesRead)
             TotalBytesRead += BytesRead
-            Prog.Value = TotalBytesRead
+            Prog.Value = Math.Min(TotalBytesRead, Prog.Maximum)
             BytesRead = HttpStream.Read(Buffer, 0, Buffer.Length)
             Application.DoEvents()
             ' Shows one decimal of MB: bytes / 1024 / 102.4 is tenths of a MB, CInt rounds, and /
@@ -289,6 +295,8 @@ Public Class ClassTools
             cmd.StartInfo.RedirectStandardError = True
             cmd.StartInfo.CreateNoWindow = True
             cmd.Start()
+            ' Standard error is read in the background so a full pipe cannot block the shell.
+            cmd.BeginErrorReadLine()
             Application.DoEvents()
             cmd.StandardInput.WriteLine(Data)
             ' Sending Exit ends the shell so ReadToEnd can return; the output also holds cmd's
@@ -312,6 +320,7 @@ Public Class ClassTools
             cmd.StartInfo.RedirectStandardError = True
             cmd.StartInfo.CreateNoWindow = False
             cmd.Start()
+            cmd.BeginErrorReadLine()
             Application.DoEvents()
             cmd.StandardInput.WriteLine(Data)
             ' Without an Exit here, ReadToEnd returns only after Data itself ends the shell.
@@ -353,8 +362,9 @@ Public Class ClassTools
     End Sub
 
     ''' <summary>
-    ''' Rounds to 0.05 steps by the hundredths digit: 8 or 9 rounds up to the next tenth, 3 to 7
-    ''' gives .05, 0 to 2 drops it. Example: 12.37 gives 12.35, 12.38 gives 12.4, 12.32 gives 12.3.
+    ''' Rounds to 0.05 steps by the hundredths digit: from hlevel up it rounds up to the next tenth,
+    ''' from mlevel up it gives .05, below that it drops it. With the default levels 8 or 9 rounds up,
+    ''' 3 to 7 gives .05, 0 to 2 drops it. Example: 12.37 gives 12.35, 12.38 gives 12.4, 12.32 gives 12.3.
     ''' </summary>
     Public Shared Function Calc_pricein(ByVal i64RoundingValue As Double, Optional ByVal hlevel As Double = 0.08, Optional ByVal mlevel As Double = 0.03, Optional ByVal llevel As Double = 0.02) As Double
         If i64RoundingValue = 0 Then Return 0
@@ -369,10 +379,10 @@ Public Class ClassTools
         bPostfix = intrestH - intrestP
         ' The difference is cut to two decimals before comparing so binary fraction noise, such as
         ' 0.0799999 for 0.08, does not drop a value into the lower step.
-        If FormatNumber(bPostfix, 2, TriState.False, TriState.False, TriState.False) >= 0.08 Then
+        If FormatNumber(bPostfix, 2, TriState.False, TriState.False, TriState.False) >= hlevel Then
             bPostfix = 0.1
             '0.07 = 0.05
-        ElseIf FormatNumber(bPostfix, 2, TriState.False, TriState.False, TriState.False) >= 0.03 Then
+        ElseIf FormatNumber(bPostfix, 2, TriState.False, TriState.False, TriState.False) >= mlevel Then
             bPostfix = 0.05
             '0.01 = 0
         Else

@@ -7,6 +7,8 @@ Public Class ToolsTests
     Public Sub B5_PricesRoundToFiveCentSteps()
         Assert.Equal({12.4, 1.4, 12.35, 12.35, 12.3, 0}, {12.38, 1.38, 12.37, 12.33, 12.32, 0}.Select(Function(v) Math.Round(ClassTools.Calc_pricein(v), 6)))
         Assert.Equal({12.4, 12.35, 12.3, -1.25, 0.2, 1.15, 2.1}, {12.38, 12.37, 12.32, -1.23, 0.18, 1.13, 2.08}.Select(Function(v) Math.Round(ClassTools.Calc_aus(v), 6)))
+        ' A caller's own levels: 0.07 already rounds up, 0.02 already gives .05.
+        Assert.Equal({12.4, 12.35}, {ClassTools.Calc_pricein(12.37, 0.07), ClassTools.Calc_pricein(12.32, mlevel:=0.02)}.Select(Function(v) Math.Round(v, 6)))
     End Sub
 
     <Fact>
@@ -19,8 +21,8 @@ Public Class ToolsTests
         Assert.False(ClassTools.IsEmail("an(a)@shop.es"))
     End Sub
 
-    ''' <summary>Serves body to requests on 127.0.0.1 until the test ends.</summary>
-    Private Shared Function Serve(body As Byte()) As (Url As String, Listener As HttpListener)
+    ''' <summary>Serves body to requests on 127.0.0.1 until the test ends; chunked, without a length, if asked.</summary>
+    Private Shared Function Serve(body As Byte(), Optional chunked As Boolean = False) As (Url As String, Listener As HttpListener)
         Dim port = New Sockets.TcpListener(IPAddress.Loopback, 0)
         port.Start()
         Dim url = "http://127.0.0.1:" & CType(port.LocalEndpoint, IPEndPoint).Port & "/"
@@ -33,7 +35,7 @@ Public Class ToolsTests
                 Try
                     Do
                         Dim c = l.GetContext()
-                        c.Response.ContentLength64 = body.Length
+                        If chunked Then c.Response.SendChunked = True Else c.Response.ContentLength64 = body.Length
                         c.Response.OutputStream.Write(body, 0, body.Length)
                         c.Response.Close()
                     Loop
@@ -65,5 +67,9 @@ Public Class ToolsTests
         Assert.Equal(data, File.ReadAllBytes(target))
         Assert.Equal({300000, 300000}, {bar.Maximum, bar.Value})
         Assert.Equal("下载更新 0.3/0.3MB", label.Text)
+        Dim unsized = Serve(data, True)
+        ClassTools.DownFile(unsized.Url & "f", target & "2", bar, label)
+        unsized.Listener.Close()
+        Assert.Equal(data, File.ReadAllBytes(target & "2"))
     End Sub
 End Class
