@@ -11,6 +11,7 @@ Public Class Class_ESC_POS
     Public Const GENERIC_READ As Integer = &H80000000I
     Public Const GENERIC_WRITE As Integer = &H40000000
     Public Const OPEN_EXISTING As Integer = 3
+    Public Declare Function CloseHandle Lib "kernel32" (ByVal hObject As IntPtr) As Boolean
 
     Public Const CRLF = Chr(13) + Chr(10)
     Public Const ESC = Chr(&H1B)
@@ -301,6 +302,7 @@ Public Class Class_ESC_POS
             If registeyEscButton.SubKeyCount > 0 Then
                 Dim GUIDArr = registeyEscButton.GetSubKeyNames()
                 For i = 0 To GUIDArr.GetLength(0) - 1
+                    registeyEscButton.Close()
                     registeyEscButton = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Control\DeviceClasses\" & GUIDArr(i).ToString(), True)
                     If registeyEscButton.SubKeyCount > 0 Then
                         Dim GUIDArr2 = registeyEscButton.GetSubKeyNames()
@@ -309,8 +311,11 @@ Public Class Class_ESC_POS
                                 Dim path1 = registeyEscButton.Name & "\" & GUIDArr2(j).ToString & "\#"
                                 sPath = CType(My.Computer.Registry.GetValue(path1, "SymbolicLink", ""), String)
                                 Try
-                                    If CreateFile(sPath, GENERIC_WRITE Or GENERIC_READ, 0, 0, OPEN_EXISTING, 0, 0).ToInt32 = -1 Then
+                                    ' The probe's handle is closed at once: it opens the port exclusively.
+                                    Dim probe As IntPtr = CreateFile(sPath, GENERIC_WRITE Or GENERIC_READ, 0, 0, OPEN_EXISTING, 0, 0)
+                                    If probe.ToInt32 = -1 Then
                                     Else
+                                        CloseHandle(probe)
                                         Return sPath
                                     End If
                                 Catch ex As Exception
@@ -327,14 +332,18 @@ Public Class Class_ESC_POS
             End If
             If sPath.Length > 0 Then
                 Try
-                    If CreateFile(sPath, GENERIC_WRITE Or GENERIC_READ, 0, 0, OPEN_EXISTING, 0, 0).ToInt32 = -1 Then
+                    Dim probe As IntPtr = CreateFile(sPath, GENERIC_WRITE Or GENERIC_READ, 0, 0, OPEN_EXISTING, 0, 0)
+                    If probe.ToInt32 = -1 Then
                         sPath = sPath.Substring(0, sPath.IndexOf("}") + 1)
-                        If CreateFile(sPath, GENERIC_WRITE Or GENERIC_READ, 0, 0, OPEN_EXISTING, 0, 0).ToInt32 = -1 Then
+                        probe = CreateFile(sPath, GENERIC_WRITE Or GENERIC_READ, 0, 0, OPEN_EXISTING, 0, 0)
+                        If probe.ToInt32 = -1 Then
                             Return (sPath & "FALSE")
                         Else
+                            CloseHandle(probe)
                             Return sPath
                         End If
                     Else
+                        CloseHandle(probe)
                         Return sPath
                     End If
                 Catch ex As Exception
@@ -480,6 +489,8 @@ Public Class Class_ESC_POS
         If fontsize <> 0 Then
             PrinterData = PrinterData & GS & "!" & Chr(fontsize) &
             str1 & GS & "!" & vbNullChar
+        Else
+            PrinterData = PrinterData & str1
         End If
         If bold = True Then
             PrinterData = PrinterData & ESC & "E" & Chr(0) 'Setting bold back to off
@@ -528,13 +539,14 @@ Public Class Class_ESC_POS
                 Point1 = New IPEndPoint(IPAddress.Parse(ipadress1), port)
             End If
             ' 1 创建Socket
-            Dim socket As Socket = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
-            ' 2 连接Server
-            socket.Connect(Point1)
-            ' 3 发送数据
-            socket.Send(System.Text.Encoding.GetEncoding("GB2312").GetBytes(msg))
-            ' 4 关闭Socket
-            socket.Close()
+            Using socket As Socket = New Socket(Point1.AddressFamily, SocketType.Stream, ProtocolType.Tcp)
+                ' 2 连接Server
+                socket.Connect(Point1)
+                ' 3 发送数据
+                socket.Send(System.Text.Encoding.GetEncoding("GB2312").GetBytes(msg))
+                ' 4 关闭Socket
+                socket.Close()
+            End Using
             Return "Send!"
         Catch ex As Exception
             Return ex.Message
@@ -847,7 +859,8 @@ Public Class Class_ESC_POS
 
             'Cut the ticket
             strOutputData = InitPrinter & strOutputData & FootSpace & vbCrLf & vbCrLf & Chr(&H1D) & "V" & Chr(1)
-            ESC_POS_Write(strOutputData, printer)
+            Dim sent As String = ESC_POS_Write(strOutputData, printer)
+            If sent <> "OK" Then Return sent
         Catch ex As Exception
             MsgBox("LPT Ticket ERR" & ex.Message)
             Return ("   LPT POS打印代码 " & ex.Message)
@@ -874,13 +887,14 @@ Public Class Class_ESC_POS
                     End If
                     My.Computer.FileSystem.WriteAllText(AppTempPath & "\prnfile.txt", strOutputData, False, System.Text.Encoding.GetEncoding("GB2312"))
 
-                    Dim sPrint As String = ("print /D:" & printer & " " & AppTempPath & "\prnfile.txt")
+                    Dim sPrint As String = ("print /D:" & printer & " """ & AppTempPath & "\prnfile.txt""")
                     Dim sRet As String = Shell(sPrint, AppWinStyle.Hide, False)
 
                     Return "OK"
                 ElseIf printer.Split("."c).Length > 2 Then
-                    SocketPrn(strOutputData, printer)
-                    Return "OK"
+                    ' SocketPrn answers "Send!" or the error's text, which is passed on.
+                    Dim sent As String = SocketPrn(strOutputData, printer)
+                    Return IIf(sent = "Send!", "OK", sent)
                 End If
             Catch
             End Try
@@ -964,7 +978,8 @@ Public Class Class_ESC_POS
             ' Cut the ticket
             Cut()
 
-            ESC_POS_Write(OutputData, CFG_Printer1)
+            Dim sent As String = ESC_POS_Write(OutputData, CFG_Printer1)
+            If sent <> "OK" Then Return "Couldn't print to this printer: " & sent & CRLF
             Return "Print sucess!"
         Catch ex As Exception
             Return "Couldn't print to this printer: " & ex.Message & CRLF
@@ -975,7 +990,8 @@ Public Class Class_ESC_POS
         Try
             ' Initialize printer (if not it keeps formats previusly set)
             Initialize()
-            ESC_POS_Write(Pulse(), CFG_Printer1)
+            Dim sent As String = ESC_POS_Write(Pulse(), CFG_Printer1)
+            If sent <> "OK" Then Return "Couldn't pulse on this printer: " & sent & CRLF
             Return "pulse sucess!"
         Catch ex As Exception
             Return "Couldn't pulse on this printer: " & ex.Message & CRLF
@@ -991,7 +1007,8 @@ Public Class Class_ESC_POS
             ' Initialize printer (if not it keeps formats previusly set)
             Initialize()
 
-            ESC_POS_Write(Beep(), CFG_Printer1)
+            Dim sent As String = ESC_POS_Write(Beep(), CFG_Printer1)
+            If sent <> "OK" Then Return "Couldn't Beep on this printer: " & sent & CRLF
             Return "Beep sucess!"
         Catch ex As Exception
             Return "Couldn't Beep on this printer: " & ex.Message & CRLF

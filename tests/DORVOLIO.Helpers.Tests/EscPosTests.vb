@@ -28,6 +28,7 @@ Public Class EscPosTests
         Dim boxes = Answering(Sub() t = Class_ESC_POS.PrintTicketTest("x", Now, Now, False, "TM-T20"))
         Assert.Equal({"系统提示|未选择打印机类型,使用默认类型SRP350"}, boxes)
         Assert.Contains("Shop name", t)
+        Assert.Equal(Esc & "@" & Esc & "a" & ChrW(1) & "Menu" & Esc & "d" & ChrW(1) & Esc & "@", New Class_ESC_POS().PosTitleStr(1, False, 0, "Menu"))
     End Sub
 
     <Fact>
@@ -39,6 +40,7 @@ Public Class EscPosTests
         Assert.StartsWith(Esc & "@" & vbCrLf & "No.ser " & marker & " 中文" & vbCrLf & Gs & "H2" & Gs & "kI" & ChrW(8) & "{B778899", bytes)
         Assert.EndsWith(Gs & "V" & ChrW(1), bytes)
         Assert.Equal("", Class_ESC_POS.barcodeNo)
+        Assert.NotEqual("OK", Class_ESC_POS.PrintTicketEscpos("127.0.0.1:1", "No answer", Now, Now, False))
     End Sub
 
     <Fact>
@@ -51,6 +53,7 @@ Public Class EscPosTests
                      vbCrLf & "1 x Pan" & vbCrLf & "2 x Café" & Esc & "!" & ChrW(0) &
                      Gs & "!" & ChrW(17) & Esc & "a" & ChrW(2) & vbCrLf & "9,99" & Esc & "a" & ChrW(0) &
                      Gs & "!" & ChrW(1) & vbCrLf & "Gracias" & Esc & "d" & ChrW(4) & Gs & "V" & "A" & ChrW(3), Job(marker))
+        Assert.StartsWith("Couldn't print to this printer: ", Class_ESC_POS.Prn_txt("", "No answer", "", "", "", "127.0.0.1:1"))
     End Sub
 
     <Fact>
