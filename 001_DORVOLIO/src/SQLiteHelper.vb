@@ -79,6 +79,9 @@ Public Class ClassSqlite
             End If
             cmd.Dispose()
         Catch
+        Finally
+            ' Closed on both paths, as SQLite_quiry does, so no handle on the db3 file stays open.
+            If conn IsNot Nothing Then conn.Close()
         End Try
     End Sub
 
