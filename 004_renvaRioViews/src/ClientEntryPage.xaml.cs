@@ -154,11 +154,12 @@ namespace renvaRio.Views
                     });
                     if (file == null)
                         return;
-                    // The factory calls GetStream again on each image load, so the stream kept in
-                    // Picture is a separate one.
+                    // The factory opens the file again on each image load (by its path: the media
+                    // file is disposed by then), so the stream kept in Picture is a separate one.
+                    var path = file.Path;
                     UserLogo.Source = ImageSource.FromStream(() =>
                      {
-                         riderPhotoStream = file.GetStream();
+                         riderPhotoStream = File.OpenRead(path);
                          return riderPhotoStream;
                      });
                     riderPhotoStream = file.GetStream();
@@ -171,9 +172,10 @@ namespace renvaRio.Views
                     var file = await CrossMedia.Current.PickPhotoAsync(new PickMediaOptions() { });
                     if (file == null)
                         return;
+                    var path = file.Path;
                     UserLogo.Source = ImageSource.FromStream(() =>
                    {
-                       riderPhotoStream = file.GetStream();
+                       riderPhotoStream = File.OpenRead(path);
                        return riderPhotoStream;
                    });
                     riderPhotoStream = file.GetStream();

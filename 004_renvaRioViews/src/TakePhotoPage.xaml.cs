@@ -124,10 +124,12 @@ namespace renvaRio.Views
                         return;
                     PhotoImage.IsVisible = true;
                     // The factory is called each time the image loads, so it opens a fresh stream
-                    // from the file every time instead of reusing one.
+                    // from the file every time instead of reusing one; by its path, since the media
+                    // file is disposed by then.
+                    var path = file.Path;
                     PhotoImage.Source = ImageSource.FromStream(() =>
                     {
-                        riderPhotoStream = file.GetStream();
+                        riderPhotoStream = File.OpenRead(path);
                         return riderPhotoStream;
                     });
                     riderPhotoStream = file.GetStream();
@@ -140,9 +142,10 @@ namespace renvaRio.Views
                         return;
                     
                     PhotoImage.IsVisible = true;
+                    var path = file.Path;
                     PhotoImage.Source = ImageSource.FromStream(() =>
                     {
-                        riderPhotoStream = file.GetStream();
+                        riderPhotoStream = File.OpenRead(path);
                         return riderPhotoStream;
                     });
                     riderPhotoStream = file.GetStream();

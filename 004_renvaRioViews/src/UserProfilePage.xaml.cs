@@ -115,9 +115,10 @@ namespace renvaRio.Views
                     MediaFile file = mediaFile;
                 if (file == null)
                     return;
+                var path = file.Path; // the factory runs after the media file is disposed
                 UserLogo.Source = ImageSource.FromStream(() =>
                 {
-                    riderPhotoStream = file.GetStream();
+                    riderPhotoStream = File.OpenRead(path);
                     return riderPhotoStream;
                 });
 
@@ -136,9 +137,10 @@ namespace renvaRio.Views
                     MediaFile file = mediaFile;
                     if (file == null)
                         return;
+                    var path = file.Path;
                     UserLogo.Source = ImageSource.FromStream(() =>
                     {
-                        riderPhotoStream = file.GetStream();
+                        riderPhotoStream = File.OpenRead(path);
                         return riderPhotoStream;
                     });
 
