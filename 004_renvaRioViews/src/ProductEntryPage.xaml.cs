@@ -46,7 +46,7 @@ namespace renvaRio.Views
         }
         private async void imgAsync()
         {
-            await Task.Run(() =>
+            await Device.InvokeOnMainThreadAsync(() =>
                  {
                      Products note = (Products)this.BindingContext;
                      // The stored image is shown only when no photo has been set yet, so a newly
@@ -155,7 +155,8 @@ namespace renvaRio.Views
                         return;
                     // The factory opens a fresh stream each time the image loads. The next line
                     // opens a separate stream for the model.
-                    PhotoImage.Source = ImageSource.FromStream(() => { var stream = file.GetStream(); riderPhotoStream = stream; return stream; });
+                    var path = file.Path; // the factory runs after the media file is disposed
+                    PhotoImage.Source = ImageSource.FromStream(() => { var stream = File.OpenRead(path); riderPhotoStream = stream; return stream; });
                     riderPhotoStream = file.GetStream();
                     ((Products)BindingContext).图片 = file.Path;
                     // The file path is always stored. The image stream is kept on the model and
@@ -173,7 +174,8 @@ namespace renvaRio.Views
                     if (file == null)
                         return;
 
-                    PhotoImage.Source = ImageSource.FromStream(() => { var stream = file.GetStream(); riderPhotoStream = stream; return stream; });
+                    var path = file.Path; // the factory runs after the media file is disposed
+                    PhotoImage.Source = ImageSource.FromStream(() => { var stream = File.OpenRead(path); riderPhotoStream = stream; return stream; });
                     riderPhotoStream = file.GetStream();
                     ((Products)BindingContext).图片 = file.Path;
                     if (App.SettingsItems.ImageSaveToDB)
