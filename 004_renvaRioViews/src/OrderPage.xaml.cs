@@ -151,9 +151,9 @@ namespace renvaRio.Views
             {
                 case "-":
                     // At zero, "-" returns before anything is saved. Otherwise quantity moves by
-                    // one QuantityPerUnit pack, e.g. step 6 takes 12 to 6.
+                    // one QuantityPerUnit pack, e.g. step 6 takes 12 to 6, and stops at zero (4 to 0).
                     if (tQty == 0) return;
-                    tQty -= step;
+                    tQty -= Math.Min(step, tQty);
                     break;
                 case "+":
                     tQty += step;
