@@ -1,6 +1,7 @@
 using DORVOLIO;
 using DORVOLIO.Models;
 using System;
+using System.Globalization;
 using System.Linq;
 using Xamarin.Essentials;
 using Xamarin.Forms;
@@ -64,7 +65,7 @@ namespace renvaRio.Views
             {
                 case "-":
                     if (qtyValue == 0) return; //禁止0以下数量
-                    qtyValue -= qtyUnit;
+                    qtyValue -= Math.Min(qtyUnit, qtyValue);
                     break;
                 case "+":
                     qtyValue += qtyUnit;
@@ -96,13 +97,13 @@ namespace renvaRio.Views
             //点击的价格和当前价格不一致，且此条商品价格为非空
             if (SQL_UnitPrice == note.价格 || note.数量 == 0) return;
 
-            string SQL_Quiry = String.Format("Select  sum(Quantity) As QuantityTotal" +
+            string SQL_Quiry = String.Format(CultureInfo.InvariantCulture, "Select  sum(Quantity) As QuantityTotal" +
                                "  FROM [Order Details] where OrderID={0} And  BarCode = N'{1}' and UnitPrice={2}", SQL_OrderID, SQL_BarCode?.Replace("'", "''"), SQL_UnitPrice);
 
             string is_existProduct = DORVOLIO.MsSQL.SQL_quiry1(SQL_Quiry, true, false);
             if (is_existProduct.Length > 0)
             {
-                is_existProduct = string.Format("{0:N0}", double.Parse(is_existProduct));
+                is_existProduct = string.Format("{0:0}", double.Parse(is_existProduct));
                 var choose = await DisplayActionSheet($"如何使用新价格({SelectedPrice})? \r\n(数量:{is_existProduct})", null, null, "切换到存在的数量", "改为选定价格", "保持原价格", "新开一行");
 
                 switch (choose)
@@ -114,7 +115,7 @@ namespace renvaRio.Views
                         pickerPrice.SelectedItem = note.价格.ToString("N2");
                         break;
                     case "改为选定价格":
-                        DORVOLIO.MsSQL.SQL_quiry1(String.Format("UPDATE [Order Details] SET UnitPrice={0} WHERE BarCode=N'{1}' and OrderID={2} and UnitPrice={3}",
+                        DORVOLIO.MsSQL.SQL_quiry1(String.Format(CultureInfo.InvariantCulture, "UPDATE [Order Details] SET UnitPrice={0} WHERE BarCode=N'{1}' and OrderID={2} and UnitPrice={3}",
                         SQL_UnitPrice, SQL_BarCode?.Replace("'", "''"), SQL_OrderID, note.价格), false, false);
                         note.价格 = SQL_UnitPrice;
                         await Navigation.PopAsync();
@@ -134,7 +135,7 @@ namespace renvaRio.Views
                         pickerPrice.SelectedItem = note.价格.ToString("N2");
                         break;
                     case "改为选定价格":
-                        DORVOLIO.MsSQL.SQL_quiry1(String.Format("UPDATE [Order Details] SET UnitPrice={0} WHERE BarCode=N'{1}' and OrderID={2} and UnitPrice={3}",
+                        DORVOLIO.MsSQL.SQL_quiry1(String.Format(CultureInfo.InvariantCulture, "UPDATE [Order Details] SET UnitPrice={0} WHERE BarCode=N'{1}' and OrderID={2} and UnitPrice={3}",
                         SQL_UnitPrice, SQL_BarCode?.Replace("'", "''"), SQL_OrderID, note.价格), false, false);
                         note.价格 = SQL_UnitPrice;
                         await Navigation.PopAsync();
