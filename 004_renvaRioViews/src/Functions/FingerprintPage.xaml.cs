@@ -23,10 +23,11 @@ namespace renvaRio.Views.Functions
         {
             var result = await CrossFingerprint.Current.AuthenticateAsync("验证你的指纹 /r/n Prove you have fingers!");
 
-            if (result.Authenticated)
+            // Authenticated is only true with a successful status; the fallback and a failed check
+            // reach their branches below by their status, and any other result shows as cancelled.
+            if (result.Authenticated || result.Status == FingerprintAuthenticationResultStatus.FallbackRequested
+                || result.Status == FingerprintAuthenticationResultStatus.Failed)
             {
-                // Authenticated is only true with a successful status, so the fallback and other
-                // branches rarely run here.
                 if (result.Status == FingerprintAuthenticationResultStatus.Succeeded)
                 {
                     LabelResult.Text = "验证成功";
