@@ -26,8 +26,8 @@ namespace renvaRio.Views.Functions
             };
             CrossNFC.Current.OnMessageReceived += (e) =>
             {//收到消息
-                // Assumes the tag holds at least one record; an empty Records throws here.
-                string message = (e as TagInfo).Records[0].Message;
+                // A blank tag, with no records, gives an empty message.
+                string message = (e as TagInfo).Records?.Length > 0 ? (e as TagInfo).Records[0].Message : "";
 
                 lblStatus2.Text = "OnMessageReceived." + message;
             };
