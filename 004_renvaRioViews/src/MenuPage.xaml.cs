@@ -41,6 +41,15 @@ namespace renvaRio.Views
             });
 
             初始化();
+            ListViewMenu.ItemSelected += async (sender, e) =>
+            {
+                // A null selection, as when the selection is cleared, must not navigate.
+                if (e.SelectedItem == null)
+                    return;
+
+                var id = (int)((HomeMenuItem)e.SelectedItem).Id;
+                await RootPage.NavigateFromMenu(id);
+            };
         }
         void 登录后()
         {
@@ -94,18 +103,9 @@ namespace renvaRio.Views
             }
             
             ListViewMenu.ItemsSource = menuItems;
-            // On the first call the handler below is not attached yet, so this only highlights
-            // Home without navigating.
+            // On the first call, from the constructor, the selection handler is not attached yet
+            // (it is attached once, after it), so this only highlights Home without navigating.
             ListViewMenu.SelectedItem = menuItems[0];
-            ListViewMenu.ItemSelected += async (sender, e) =>
-            {
-                // A null selection, as when the selection is cleared, must not navigate.
-                if (e.SelectedItem == null)
-                    return;
-
-                var id = (int)((HomeMenuItem)e.SelectedItem).Id;
-                await RootPage.NavigateFromMenu(id);
-            };
         }
     }
 }
