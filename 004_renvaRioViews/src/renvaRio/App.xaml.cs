@@ -159,7 +159,7 @@ namespace renvaRio
             Preferences.Set("DSID", SettingsItems.DSID);
             Preferences.Set("DSUser", SettingsItems.DSUser);
             Preferences.Set("DSPassword", SettingsItems.DSPassword);
-            Preferences.Set("SyncTime", DateTime.Now.ToString());
+            Preferences.Set("SyncTime", SettingsItems.SyncTime);
             Preferences.Set("isLocalDB", SettingsItems.isLocalDB);
             Preferences.Set("IP", SettingsItems.IP);
             Preferences.Set("PORT", SettingsItems.PORT);
