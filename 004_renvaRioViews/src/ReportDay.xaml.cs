@@ -83,11 +83,12 @@ namespace renvaRio.Views
             string 状态 = "";
 
             string 查询条件 = "";
+            DateTime 开始 = date1.Date, 结束 = date2.Date;
 
             // The order list and the totals are loaded one after the other with the same range and
             // condition, so the totals row matches the listed orders.
-            listViewOrdersList.ItemsSource = await DORVOLIO.Services.报表.日报表Async(date1.Date, date2.Date, 查询条件+状态, $" ORDER BY Orders.OrderDate,Orders.OrderID");
-            listViewOrdersListTotal.ItemsSource = await DORVOLIO.Services.报表.日报表合计Async(date1.Date,date2.Date, 查询条件 + 状态, "");
+            listViewOrdersList.ItemsSource = await DORVOLIO.Services.报表.日报表Async(开始, 结束, 查询条件+状态, $" ORDER BY Orders.OrderDate,Orders.OrderID");
+            listViewOrdersListTotal.ItemsSource = await DORVOLIO.Services.报表.日报表合计Async(开始, 结束, 查询条件 + 状态, "");
             sw.Stop();
 
             Console.WriteLine($"\r\n*** async 初始化 OrdersListPage  耗时:{sw.ElapsedMilliseconds}毫秒");
