@@ -21,6 +21,7 @@ namespace renvaRio.Views.Functions
             Stream imgStr = await signatureView.GetImageStreamAsync(SignatureImageFormat.Png, true, true);
             // A null stream is logged as length 0 instead of throwing.
             Console.WriteLine("签名长度"+(imgStr?.Length ?? 0).ToString());
+            imgStr?.Dispose();
             // Kept in a field so the drawn strokes outlive this handler.
             strokes = signatureView.Strokes;
 
