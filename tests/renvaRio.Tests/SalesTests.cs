@@ -2,6 +2,7 @@ using DORVOLIO.Models;
 using renvaRio.Views;
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.Linq;
 using Xamarin.Forms;
 using Xunit;
@@ -95,6 +96,11 @@ namespace renvaRio.Tests
             Assert.Contains($"单号: {id}\n{cola}\n  2 x 3.50 -0% = 7.00\n合计: 7.00\n", ticket);
             page.Find<Button>("btnPrintA4").Click();
             Wait(() => Exec("select Task from TaskList") as string == "print=" + id, "the A4 print task");
+
+            Exec("update [Order Details] set Quantity = 1 where OrderID = @o", ("@o", id)); // below its pack of 2
+            page.Find<Button>("btnRefresh").Click();
+            All(list.Cell(list.Rows<OrderDetails>(r => r.Count == 1 && r[0].数量 == 1)[0])).OfType<Button>().Single(b => b.Text == "-").Click();
+            Wait(() => Lines(id) == "", "the line taken to zero, not below");
         }
 
         /// <summary>An order of today in service with 2 of the product at 3.50, opened from the order list.</summary>
@@ -151,12 +157,23 @@ namespace renvaRio.Tests
             minus.Click();
             Wait(() => Exec("select SubTotal from Orders where OrderID = @o", ("@o", id)) is decimal t && t == 13.3m && Lines(id) == "1x7-10 2x3.5-0", "the total");
 
-            renvaRio.Host.Phone.Answers.Enqueue("4.2");
+            Exec("update [Order Details] set Quantity = 1000 where UnitPrice = 7");
+            price.SelectedItem = "3.50";
+            renvaRio.Host.Phone.Answers.Enqueue("切换到存在的数量");
+            price.SelectedItem = "7.00";
+            Wait(() => entry.Find<Editor>("qty").Text == "1000", "the quantity at 7.00");
+            plus.Click();
+            Wait(() => Lines(id) == "1001x7-10 2x3.5-0", "the line of 1001");
+
+            var culture = CultureInfo.CurrentCulture;
+            CultureInfo.CurrentCulture = new CultureInfo("de-DE"); // a phone that writes 4,2
+            renvaRio.Host.Phone.Answers.Enqueue("4,2");
             renvaRio.Host.Phone.Answers.Enqueue("改为选定价格");
             price.SelectedItem = "自定价格";
             Dialog("自定价格");
             Assert.Same(page, Shown<OrderPage>());
-            Assert.Equal("1x7-10 2x4.2-0", Lines(id));
+            CultureInfo.CurrentCulture = culture;
+            Assert.Equal("1001x7-10 2x4.2-0", Lines(id));
         }
 
         [Fact]

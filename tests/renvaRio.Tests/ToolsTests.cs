@@ -128,7 +128,7 @@ namespace renvaRio.Tests
             Environment.SetEnvironmentVariable("RENVARIO_FINGERPRINT", "yes");
             Wait(() => Open<FingerprintPage>().Find<Label>("LabelResult").Text == "验证成功", "the fingerprint");
             Environment.SetEnvironmentVariable("RENVARIO_FINGERPRINT", "no");
-            Wait(() => Open<FingerprintPage>().Find<Label>("LabelResult").Text == "取消验证", "the refused fingerprint");
+            Wait(() => Open<FingerprintPage>().Find<Label>("LabelResult").Text == "验证结果 Failed", "the refused fingerprint");
 
             Environment.SetEnvironmentVariable("RENVARIO_NFC_TAG", "hola");
             var nfc = Open<NfcPage>();
