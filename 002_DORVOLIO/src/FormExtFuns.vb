@@ -54,6 +54,7 @@ Public Class FormExtFuns
                             txtLog.Text += vbCrLf & "打印" & args1(1)
                         Catch ex As Exception
                             ToolStrip服务状态.Text = "打开单据失败 "
+                            Exit Sub
                         End Try
                         ToolStrip服务状态.Text = "打印申请" & args1(1)
                     Case "printTicket"
@@ -232,8 +233,7 @@ Public Class FormExtFuns
                 msg = String.Format("{0} , 单号 {1} 不存在 ", Now.ToString, arr1(0))
                 Console.WriteLine(msg)
                 Invoke(New 信息Delegate(AddressOf Thread信息Err), msg)
-                ThreadRowCountCompleted += 1
-                If ThreadRowCount = ThreadRowCountCompleted Then ThreadRowCount = 0 : ThreadRowCountCompleted = 0 : Invoke(New initDelegate(AddressOf ThreadCompletedAll))
+                If Interlocked.Increment(ThreadRowCountCompleted) = ThreadRowCount Then ThreadRowCount = 0 : ThreadRowCountCompleted = 0 : Invoke(New initDelegate(AddressOf ThreadCompletedAll))
                 Exit Sub
             End If
             手撸控件.打印(arr1)
@@ -244,7 +244,13 @@ Public Class FormExtFuns
             Console.WriteLine(String.Format("{0}: Task {1} err : {2}", Now.ToString, arr1(2), ex.Message))
             Dim msg As String = String.Format("任务重试{0}/{1}", arr1(2), arr1(3))
             Invoke(New 信息Delegate(AddressOf Thread信息Err), msg)
-            ' After a failure the same order is retried after 300 ms, repeating until it succeeds.
+            ' After a failure the same order is retried once after 300 ms (arr1(4) marks the retry); when
+            ' the retry fails too, it is counted as finished, as a missing order is.
+            If arr1(4) Then
+                If Interlocked.Increment(ThreadRowCountCompleted) = ThreadRowCount Then ThreadRowCount = 0 : ThreadRowCountCompleted = 0 : Invoke(New initDelegate(AddressOf ThreadCompletedAll))
+                Exit Sub
+            End If
+            arr1(4) = True
             Threading.Thread.Sleep(300)
             打印A4_输出PDF(arr1)
         End Try
@@ -255,9 +261,8 @@ Public Class FormExtFuns
     ''' </summary>
     Private Sub ThreadCompletedQ(sender As Object, e As EventArgs)
         Invoke(New initDelegate(AddressOf ThreadCompleted1))
-        ThreadRowCountCompleted += 1
         ' When the last job finishes, the counters reset so the summary is shown once.
-        If ThreadRowCount = ThreadRowCountCompleted Then
+        If Interlocked.Increment(ThreadRowCountCompleted) = ThreadRowCount Then
             ThreadRowCount = 0
             ThreadRowCountCompleted = 0
             Invoke(New initDelegate(AddressOf ThreadCompletedAll))
@@ -275,7 +280,7 @@ Public Class FormExtFuns
         MsgBox("批量打印完成", vbInformation, "系统提示")
     End Sub
     Private Sub ThreadCompleted1()
-        If ProgressBar1.Value > ProgressBar1.Maximum Then Exit Sub
+        If ProgressBar1.Value >= ProgressBar1.Maximum Then Exit Sub
         ProgressBar1.Value += 1
     End Sub
     Private Sub 退出ToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles 退出ToolStripMenuItem.Click

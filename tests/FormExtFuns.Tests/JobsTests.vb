@@ -74,6 +74,20 @@ Public Class JobsTests
     End Sub
 
     <Fact>
+    Public Sub C4_AnOrderThatCannotPrintIsRetriedOnceAndTheBatchEnds()
+        Dim cs = NewDatabase(), id = StoreOrder(cs)
+        Using f = Open(Cfg(cs))
+            File.WriteAllText(PdfFolder, "")
+            f.CheckBoxPDF.Checked = True
+            f.btnTest101.PerformClick()
+            WaitFor(Function() Boxes.Contains("系统提示|批量打印完成"), "the summary")
+            Assert.Contains("任务重试1/50", f.txtLog.Text)
+            Assert.Equal(0, f.ProgressBar1.Value)
+            File.Delete(PdfFolder)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub C5_DebugSwitchIsKept()
         Using f = Open("")
             Assert.Equal("生产", f.btnNewToken.Text)
