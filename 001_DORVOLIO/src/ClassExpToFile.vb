@@ -162,9 +162,7 @@ Public Class ClassExpToFile
                 For i = 0 To DataGridViewEXP.Columns.Count - 1
                     If DataGridViewEXP.Columns(i).Visible Then
                         Dim clsval As String = IIf(DataGridViewEXP(i, j).Value Is System.DBNull.Value, " ", DataGridViewEXP(i, j).Value).ToString
-                        ' A value holding a comma, quote or line break is quoted, its quotes doubled, so it stays one field.
-                        If clsval.IndexOfAny(("," & """" & vbCrLf).ToCharArray) <> -1 Then clsval = """" & clsval.Replace("""", """""") & """"
-                        sw.Write(clsval & ",")
+                        sw.Write(CsvField(clsval) & ",")
                     End If
                 Next
                 sw.Write(vbLf)
@@ -713,8 +711,7 @@ Public Class ClassExpToFile
                                 Case Else
                                     fieldtype = DbType.Object
                             End Select
-                            ' In a .csv a value holding a comma, quote or line break is quoted, its quotes doubled.
-                            If csv AndAlso (fieldvalue & "").IndexOfAny(("," & """" & vbCrLf).ToCharArray) <> -1 Then fieldvalue = """" & (fieldvalue & "").Replace("""", """""") & """"
+                            If csv Then fieldvalue = CsvField(fieldvalue & "")
                             sb.Append(fieldvalue & IIf(csv, ",", vbTab))
                         Catch ex As Exception
                         End Try
@@ -1077,6 +1074,11 @@ Public Class ClassExpToFile
             Return ""
         Finally
         End Try
+    End Function
+
+    ''' <summary>A .csv field: a value holding a comma, quote or line break is quoted, its quotes doubled, so it stays one field.</summary>
+    Private Shared Function CsvField(ByVal value As String) As String
+        Return If(value.IndexOfAny(("," & """" & vbCrLf).ToCharArray) <> -1, """" & value.Replace("""", """""") & """", value)
     End Function
 
     Private Shared Function QueryOrderValue(ByVal sql As String, ByVal OrderID As String, ByVal ConnectionString As String) As String
