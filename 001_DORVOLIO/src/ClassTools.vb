@@ -28,44 +28,43 @@ Public Class ClassTools
     Public Shared Function GetOSText() As String
         With System.Environment.OSVersion
             Dim v As Version = .Version
-            Dim str = ""
             Select Case .Platform
                 Case PlatformID.Win32S
-                    Return str & "3.1"
+                    Return "3.1"
                 Case PlatformID.Win32Windows
                     ' A minor version not listed falls through to "Unknown".
                     Select Case v.Minor
                         Case 0
-                            Return str & "95"
+                            Return "95"
                         Case 10
-                            Return str & "98"
+                            Return "98"
                         Case 90
-                            Return str & "Me"
+                            Return "Me"
                     End Select
                 Case PlatformID.Win32NT
                     Select Case v.Major
                         Case 3
-                            Return str & "NT 3.51"
+                            Return "NT 3.51"
                         Case 4
-                            Return str & "NT 4.0"
+                            Return "NT 4.0"
                         Case 5
                             Select Case v.Minor
                                 Case 0
-                                    Return str & "2000"
+                                    Return "2000"
                                 Case 1
-                                    Return str & "XP"
+                                    Return "XP"
                                 Case 2
-                                    Return str & "2003"
+                                    Return "2003"
                             End Select
                         ' Major 6 covers Vista through 8; without a manifest declaring support,
                         ' later Windows also report 6.x here.
                         Case 6
-                            Return str & "V/Win7/Win10"
+                            Return "V/Win7/Win10"
                     End Select
                 Case PlatformID.WinCE
-                    Return str & "CE " & v.Major.ToString & "." & v.Minor.ToString
+                    Return "CE " & v.Major.ToString & "." & v.Minor.ToString
             End Select
-            Return str & "Unknown"
+            Return "Unknown"
         End With
     End Function
 
@@ -116,8 +115,7 @@ Public Class ClassTools
         ' The result is cached on first call, so is64Bit must be set before anything calls this or
         ' SentMail.
         If GetOSVerStr.Length > 0 Then Return GetOSVerStr
-        Dim sys As String = ""
-        sys = GetOSVersionText()
+        Dim sys As String = GetOSVersionText()
         If is64Bit Then
             sys = sys & "CPU64:" & Environment.ProcessorCount
         Else
@@ -131,7 +129,6 @@ Public Class ClassTools
         BodyStr += "Windows " & GetOSVer() & vbCrLf
         BodyStr += "IP  " & GetIP() & vbCrLf
         ' The body is sent as HTML, so line breaks must become <br> to show.
-        BodyStr = BodyStr.Replace(vbCrLf, "<br>")
         BodyStr = BodyStr.Replace(vbCrLf, "<br>")
         Dim mail As New MailMessage()
         With mail
