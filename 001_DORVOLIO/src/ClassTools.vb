@@ -205,14 +205,13 @@ Public Class ClassTools
     ''' Returns "F" when there is no network, the body is empty or any error occurs, so a server
     ''' answer of exactly "F" cannot be told apart from a failure.
     ''' </summary>
-    Public Shared Function GetRegPrivate(ByVal ip As String, Optional ByVal savepath As String = "") As String
+    Public Shared Function GetRegPrivate(ByVal url As String, Optional ByVal savepath As String = "") As String
         Try
             If Not My.Computer.Network.IsAvailable Then
                 Return "F"
             End If
 
-            Dim php As String = ip
-            Dim request As HttpWebRequest = HttpWebRequest.Create(php)
+            Dim request As HttpWebRequest = HttpWebRequest.Create(url)
             Dim response As HttpWebResponse = request.GetResponse()
 
             Dim dataStream As IO.Stream = response.GetResponseStream()
@@ -363,15 +362,14 @@ Public Class ClassTools
     ''' from mlevel up it gives .05, below that it drops it. With the default levels 8 or 9 rounds up,
     ''' 3 to 7 gives .05, 0 to 2 drops it. Example: 12.37 gives 12.35, 12.38 gives 12.4, 12.32 gives 12.3.
     ''' </summary>
-    Public Shared Function Calc_pricein(ByVal i64RoundingValue As Double, Optional ByVal hlevel As Double = 0.08, Optional ByVal mlevel As Double = 0.03, Optional ByVal llevel As Double = 0.02) As Double
-        If i64RoundingValue = 0 Then Return 0
+    Public Shared Function Calc_pricein(ByVal value As Double, Optional ByVal hlevel As Double = 0.08, Optional ByVal mlevel As Double = 0.03, Optional ByVal llevel As Double = 0.02) As Double
+        If value = 0 Then Return 0
         Dim intRH As Double
         Dim intrestH As Double
         Dim intrestP As Double
         Dim bPostfix As Double
-        Dim lReturn As Double
-        intRH = Math.Floor(CDbl(i64RoundingValue))
-        intrestH = i64RoundingValue - intRH
+        intRH = Math.Floor(value)
+        intrestH = value - intRH
         intrestP = Math.Floor(intrestH * 10) / 10
         bPostfix = intrestH - intrestP
         ' The difference is cut to two decimals before comparing so binary fraction noise, such as
@@ -385,23 +383,21 @@ Public Class ClassTools
         Else
             bPostfix = 0.0
         End If
-        lReturn = intRH + intrestP + bPostfix
-        Return lReturn
+        Return intRH + intrestP + bPostfix
     End Function
 
     ''' <summary>
     ''' Same steps as Calc_pricein, comparing the difference cut to two decimals. Negative values floor downward:
     ''' -1.23 gives -2 + 0.7 + 0.05 = -1.25.
     ''' </summary>
-    Public Shared Function Calc_aus(ByVal i64RoundingValue As Double) As Double
-        If i64RoundingValue = 0 Then Return 0
+    Public Shared Function Calc_aus(ByVal value As Double) As Double
+        If value = 0 Then Return 0
         Dim intRH As Double
         Dim intrestH As Double
         Dim intrestP As Double
         Dim bPostfix As Double
-        Dim lReturn As Double
-        intRH = Math.Floor(CDbl(i64RoundingValue))
-        intrestH = i64RoundingValue - intRH
+        intRH = Math.Floor(value)
+        intrestH = value - intRH
         intrestP = Math.Floor(intrestH * 10) / 10
         bPostfix = intrestH - intrestP
         If FormatNumber(bPostfix, 2, TriState.False, TriState.False, TriState.False) >= 0.08 Then
@@ -411,14 +407,13 @@ Public Class ClassTools
         Else
             bPostfix = 0.0
         End If
-        lReturn = intRH + intrestP + bPostfix
-        Return lReturn
+        Return intRH + intrestP + bPostfix
     End Function
 
-    Public Shared Function Getshortname(ByVal ByVallongname As String) As String
+    Public Shared Function Getshortname(ByVal longname As String) As String
         Dim Shortname As New StringBuilder(256)
         ' The 256-character buffer caps the returned path length.
-        GetShortPathName(ByVallongname, Shortname, Shortname.Capacity)
+        GetShortPathName(longname, Shortname, Shortname.Capacity)
         Return Shortname.ToString()
     End Function
 
