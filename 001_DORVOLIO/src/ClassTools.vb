@@ -431,7 +431,7 @@ Public Class ClassTools
             Else
                 ' Arguments are not quoted, so the archive name and source path must not contain
                 ' spaces.
-                tmpstr = "a " + ZipFileName + " " + ZipSourcePath & ""
+                tmpstr = "a " + ZipFileName + " " + ZipSourcePath
             End If
             executing.StartInfo.FileName = exefilepath
             executing.StartInfo.Arguments = tmpstr
@@ -453,10 +453,9 @@ Public Class ClassTools
         Dim myAssembly As Reflection.Assembly = Reflection.Assembly.GetExecutingAssembly()
         ' ResourceName must be the full manifest name including the default namespace; an unknown
         ' name gives no stream and the StreamReader constructor throws.
-        Dim Str As System.IO.Stream = myAssembly.GetManifestResourceStream(ResourceName)
-        Dim sr As New System.IO.StreamReader(Str)
-        Dim StrMessage As String = sr.ReadToEnd
-        Return StrMessage
+        Dim stream As System.IO.Stream = myAssembly.GetManifestResourceStream(ResourceName)
+        Dim sr As New System.IO.StreamReader(stream)
+        Return sr.ReadToEnd
     End Function
 
     Public Shared Sub 初始化DGVT(ByVal DataGridView2 As DataGridView)
@@ -519,7 +518,6 @@ Public Class ClassTools
         My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Control Panel\International", "iLZero", "1")
         My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Control Panel\International", "iTimePrefix", "0")
         My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Control Panel\International", "sLongDate16", "dddd', 'MMMM' 'dd', 'yyyy")
-        My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Control Panel\International", "sShortDate", "yyyy/M/d")
         My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Control Panel\International", "sLongDate", "yyyy'年'M'月'd'日'")
         My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Control Panel\International", "sTimeFormat", "H:mm:ss")
         My.Computer.Registry.SetValue("HKEY_CURRENT_USER\Control Panel\International", "sShortTime", "H:mm")
