@@ -99,9 +99,9 @@ Public Class winformCtrl
     '' ***通过设置颜色
     Public Shared Sub setBackColor(FormA As Object, ByVal BGcfg As String)
         Try
-            Dim formname = DORVOLIO.vb.MsSQL.GetSettings("ConfigBG", "TransString")
+            Dim colorName = DORVOLIO.vb.MsSQL.GetSettings("ConfigBG", "TransString")
             ' "XXXX", an empty value and "Transparent" all leave the form's current color.
-            If formname <> "XXXX" AndAlso formname <> "" AndAlso formname <> "Transparent" Then FormA.BackColor = Color.FromName(formname)
+            If colorName <> "XXXX" AndAlso colorName <> "" AndAlso colorName <> "Transparent" Then FormA.BackColor = Color.FromName(colorName)
         Catch : End Try
     End Sub
     Public Shared Function init(ByVal ReportDataSourceName As String, ByVal ReportDataSourceDIYValueBindingSource As BindingSource, ByVal Resources As ComponentModel.ComponentResourceManager, ByVal rdlcFileName As String) As Microsoft.Reporting.WinForms.ReportViewer
@@ -218,10 +218,10 @@ Public Class winformCtrl
     Public Class DGV
     ''****************************************************************
     '' ***设置数值列标题带单位
-    Public Shared Sub 预设单位(ByVal ColumnOne As DataGridViewTextBoxColumn, ByVal DiamelBits As Integer)
+    Public Shared Sub 预设单位(ByVal ColumnOne As DataGridViewTextBoxColumn, ByVal decimalDigits As Integer)
         ' Example: 2 gives "N2", which shows 1234.5 as 1,234.50 with the current culture's
         ' separators.
-        ColumnOne.DefaultCellStyle.Format = "N" & DiamelBits
+        ColumnOne.DefaultCellStyle.Format = "N" & decimalDigits
     End Sub
     End Class
 End Class
