@@ -103,8 +103,8 @@ Public Class Class_ESC_POS
     Public Shared ReadOnly NumericUpDownEndTicket As Integer = 4
 
     Public Shared Function ListAllPorts() As String()
-        Dim Path As String = CType(My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SYSTEM\CurrentControlSet\Services\usbprint\Enum", "Count", "0"), String)
-        ReDim LocalPorts(CDbl(Path) + My.Computer.Ports.SerialPortNames.Count() + 5)
+        Dim usbCount As String = CType(My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SYSTEM\CurrentControlSet\Services\usbprint\Enum", "Count", "0"), String)
+        ReDim LocalPorts(CDbl(usbCount) + My.Computer.Ports.SerialPortNames.Count() + 5)
         LocalPorts(0) = "LPT1"
         LocalPorts(1) = "LPT2"
         LocalPorts(2) = "USB"
@@ -112,9 +112,9 @@ Public Class Class_ESC_POS
         LocalPorts(4) = "\\网络打印机"
         Dim sKey As String
         Dim index As Integer = 4
-        If CDbl(Path) > 0 Then
+        If CDbl(usbCount) > 0 Then
             Dim i As Integer
-            For i = 0 To CInt(Path) - 1
+            For i = 0 To CInt(usbCount) - 1
                 sKey = CType(My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SYSTEM\CurrentControlSet\Services\usbprint\Enum", CType(i, String), "0"), String)
                 index += 1
                 LocalPorts(index) = sKey
@@ -296,19 +296,19 @@ Public Class Class_ESC_POS
             Dim UsbNameUsb = UsbName
             Dim sPath As String = ""
             UsbName = "##?#" & Replace(UsbName, "\", "#")
-            Dim registeyEscButton As Microsoft.Win32.RegistryKey
+            Dim regKey As Microsoft.Win32.RegistryKey
 
-            registeyEscButton = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Control\DeviceClasses", True)
-            If registeyEscButton.SubKeyCount > 0 Then
-                Dim GUIDArr = registeyEscButton.GetSubKeyNames()
+            regKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Control\DeviceClasses", True)
+            If regKey.SubKeyCount > 0 Then
+                Dim GUIDArr = regKey.GetSubKeyNames()
                 For i = 0 To GUIDArr.GetLength(0) - 1
-                    registeyEscButton.Close()
-                    registeyEscButton = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Control\DeviceClasses\" & GUIDArr(i).ToString(), True)
-                    If registeyEscButton.SubKeyCount > 0 Then
-                        Dim GUIDArr2 = registeyEscButton.GetSubKeyNames()
+                    regKey.Close()
+                    regKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SYSTEM\CurrentControlSet\Control\DeviceClasses\" & GUIDArr(i).ToString(), True)
+                    If regKey.SubKeyCount > 0 Then
+                        Dim GUIDArr2 = regKey.GetSubKeyNames()
                         For j = 0 To GUIDArr2.GetLength(0) - 1
                             If Not GUIDArr2(j).ToString().IndexOf(UsbName) = -1 Then
-                                Dim path1 = registeyEscButton.Name & "\" & GUIDArr2(j).ToString & "\#"
+                                Dim path1 = regKey.Name & "\" & GUIDArr2(j).ToString & "\#"
                                 sPath = CType(My.Computer.Registry.GetValue(path1, "SymbolicLink", ""), String)
                                 Try
                                     ' The probe's handle is closed at once: it opens the port exclusively.
