@@ -215,7 +215,7 @@ Public Class Class_ESC_POS
             Dim MonLine41 = ""
             MonLine41 = MonLine41.PadRight(PrnOneLineWords, "=")
             Try
-                strOutputData = strOutputData & Chr(&H1D) & "!" & Chr(prn_LPTFont) & ShopFullname & vbCrLf & Chr(&H1D) & "!" & vbNullChar
+                strOutputData = strOutputData & GS & "!" & Chr(prn_LPTFont) & ShopFullname & vbCrLf & GS & "!" & vbNullChar
                 If niName <> "" Then strOutputData = strOutputData & niName & CRLF
                 strOutputData = strOutputData & NifInfo & CRLF
                 strOutputData = strOutputData & Adresse & "," & Cpostal & CRLF
@@ -247,8 +247,7 @@ Public Class Class_ESC_POS
             strOutputData = strOutputData & vbCrLf & "CHINESE 中文测试" & vbCrLf
             strOutputData = strOutputData & Details & CRLF
 
-            Dim cESC = Chr(&H1B)
-            Dim InitPrinter = cESC + "@"
+            Dim InitPrinter = ESC + "@"
             Dim FootSpace = ""
             Try
                 For j As Integer = 0 To 3
@@ -261,7 +260,7 @@ Public Class Class_ESC_POS
                 strOutputData = PrnNVlogo(strOutputData)
             End If
 
-            strOutputData = InitPrinter & strOutputData & FootSpace & vbCrLf & vbCrLf & Chr(&H1D) & "V" & vbNullChar
+            strOutputData = InitPrinter & strOutputData & FootSpace & vbCrLf & vbCrLf & GS & "V" & vbNullChar
             strOutputData = TransESpos(strOutputData)
             Return strOutputData
         Catch ex As Exception
@@ -517,7 +516,6 @@ Public Class Class_ESC_POS
     End Function
     '西班牙字符转换
     Public Shared Function TransESpos(strOutputData As String) As String
-        Dim ESC As String = Chr(27)
         strOutputData = strOutputData.Replace("ñ", ESC & "R" & Chr(7) & "|" & ESC & "R" & Chr(0))
         strOutputData = strOutputData.Replace("Ñ", ESC & "R" & Chr(7) & "\" & ESC & "R" & Chr(0))
         strOutputData = strOutputData.Replace("¡", ESC & "R" & Chr(7) & "[" & ESC & "R" & Chr(0))
@@ -658,12 +656,12 @@ Public Class Class_ESC_POS
     End Sub
     Public Shared Sub TotalMin(ByVal text1 As String)
         SetTextSize(1, 2)
-        SetJustification(2)
+        SetJustification(JUSTIFY_RIGHT)
         Text(Trans("\n" & text1))
-        SetJustification(0)
+        SetJustification(JUSTIFY_LEFT)
     End Sub
     Public Shared Sub FootCenter(text1 As String)
-        SetJustification(1)
+        SetJustification(JUSTIFY_CENTER)
         SetTextSize(1, 1)
         Text(Trans("\n" & text1))
     End Sub
@@ -758,7 +756,7 @@ Public Class Class_ESC_POS
                 If Not TicketPrintHead1 Then PrnHead = 5
                 Select Case PrnHead
                     Case 0
-                        If PrnHead1 Then strOutputData = strOutputData & Chr(&H1D) & "!" & Chr(prn_LPTFont) & ShopFullname & vbCrLf & Chr(&H1D) & "!" & vbNullChar
+                        If PrnHead1 Then strOutputData = strOutputData & GS & "!" & Chr(prn_LPTFont) & ShopFullname & vbCrLf & GS & "!" & vbNullChar
                         If PrnHead2 Then
                             If PrnHead2WhenFac Then
                                 If TaxNoWW Then
@@ -794,7 +792,7 @@ Public Class Class_ESC_POS
                         End If
                         strOutputData = strOutputData & multi_leng_str.prn_txt & My.Computer.Name & CRLF
                     Case 1
-                        If PrnHead1 Then strOutputData = strOutputData & Chr(&H1D) & "!" & Chr(prn_LPTFont) & ShopFullname & vbCrLf & Chr(&H1D) & "!" & vbNullChar
+                        If PrnHead1 Then strOutputData = strOutputData & GS & "!" & Chr(prn_LPTFont) & ShopFullname & vbCrLf & GS & "!" & vbNullChar
                         If PrnHead2 Then
                             If PrnHead2WhenFac Then
                                 If TaxNoWW Then
@@ -805,7 +803,7 @@ Public Class Class_ESC_POS
                             End If
                         End If
                     Case 2
-                        If PrnHead1 Then strOutputData = strOutputData & Chr(&H1D) & "!" & Chr(prn_LPTFont) & ShopFullname & vbCrLf & Chr(&H1D) & "!" & vbNullChar
+                        If PrnHead1 Then strOutputData = strOutputData & GS & "!" & Chr(prn_LPTFont) & ShopFullname & vbCrLf & GS & "!" & vbNullChar
                         If PrnHead2 Then
                             If PrnHead2WhenFac Then
                                 If TaxNoWW Then
@@ -827,7 +825,7 @@ Public Class Class_ESC_POS
             End Try
             If barcodeNo.Length > 0 Then
                 If Details.IndexOf("No.ser") <> -1 Then
-                    Details = Details & vbCrLf & Chr(&H1D) & "H2" & Chr(&H1D) & "k" & "I" & Chr(barcodeNo.Length + 2) & "{B" & barcodeNo
+                    Details = Details & vbCrLf & GS & "H2" & GS & "k" & "I" & Chr(barcodeNo.Length + 2) & "{B" & barcodeNo
                 End If
                 If Details.IndexOf("NO.COD.") <> -1 Then
                     Details = Details & "" & Chr(barcodeNo.Length + 2) & "{B" & barcodeNo
@@ -842,9 +840,7 @@ Public Class Class_ESC_POS
                 ParkingBarcodeExitTxt = ""
             End If
             strOutputData = strOutputData & Details & CRLF
-            Dim cESC = Chr(&H1B)
-            Dim CLF = Chr(&HA)
-            Dim InitPrinter = cESC + "@"
+            Dim InitPrinter = ESC + "@"
             'Initialize printer (if not it keeps formats previusly set)
             Dim FootSpace = ""
             Try
@@ -858,7 +854,7 @@ Public Class Class_ESC_POS
             End If
 
             'Cut the ticket
-            strOutputData = InitPrinter & strOutputData & FootSpace & vbCrLf & vbCrLf & Chr(&H1D) & "V" & Chr(1)
+            strOutputData = InitPrinter & strOutputData & FootSpace & vbCrLf & vbCrLf & GS & "V" & Chr(1)
             Dim sent As String = ESC_POS_Write(strOutputData, printer)
             If sent <> "OK" Then Return sent
         Catch ex As Exception
