@@ -186,7 +186,6 @@ Public Class ClassExpToFile
             If Not My.Computer.FileSystem.DirectoryExists(My.Computer.FileSystem.SpecialDirectories.Desktop & "\EXP_PDF\" & F2_Txt) Then My.Computer.FileSystem.CreateDirectory(My.Computer.FileSystem.SpecialDirectories.Desktop & "\EXP_PDF\" & F2_Txt)
 
             If fullFileName.Length = 0 Then
-                fullFileName = "ds"
                 fullFileName = String.Format("{0}\ds_{1}.xlsx", My.Computer.FileSystem.SpecialDirectories.Desktop & "\EXP_PDF\", Now.Ticks.ToString())
             End If
             ' The provider cannot delete rows from a sheet, so a workbook chosen to be replaced is
@@ -663,15 +662,13 @@ Public Class ClassExpToFile
     Public Shared Sub Sql2csv(ByVal sqlstr As String, ByVal filename As String, ByVal ConnectionString As String, ByVal csv As Boolean, ByVal ExpExcelCfg1 As Boolean)
         Try
             Dim sb As New StringBuilder
-            Dim temp As String = ""
 
-            Dim sqlquery As String = sqlstr
-            Dim da As SqlCommand
+            Dim cmd As SqlCommand
             Dim dr As SqlDataReader
             Dim cn As New SqlConnection(ConnectionString)
             cn.Open()
-            da = New SqlCommand(sqlquery, cn)
-            dr = da.ExecuteReader
+            cmd = New SqlCommand(sqlstr, cn)
+            dr = cmd.ExecuteReader
             While dr.Read
                 Try
                     For i As Integer = 0 To dr.FieldCount - 1
