@@ -749,7 +749,6 @@ Public Class ClassExpToFile
         Try
 
             Dim ds As New DataSet
-            Dim temp As String
 
             Dim stemp As String = ""
             Dim s0 As String = vbCrLf & "<q1:FatturaElettronica versione=""FPR12"" xmlns:q1=""http://ivaservizi.agenziaentrate.gov.it/docs/xsd/fatture/v1.2"">" & vbCrLf
@@ -803,24 +802,23 @@ Public Class ClassExpToFile
                 MyCommand5.Connection = Conn5
                 MyCommand5.CommandText = qry
                 MyCommand5.Parameters.AddWithValue("@OrderID", OrderID)
-                Dim jsonMyDataReader As SqlDataReader
-                jsonMyDataReader = MyCommand5.ExecuteReader()
-                Dim item As New Newtonsoft.Json.Linq.JObject
+                Dim reader As SqlDataReader
+                reader = MyCommand5.ExecuteReader()
 
-                While (jsonMyDataReader.Read())
+                While (reader.Read())
                     客户已读 = True
-                    客户姓名 = jsonMyDataReader("CompanyName").ToString
-                    客户税号 = jsonMyDataReader("TaxNumber").ToString
-                    客户税号2 = jsonMyDataReader("TaxNumber2").ToString
-                    CodiceDestinatario = jsonMyDataReader("TaxNumberAtt").ToString.ToUpper
-                    PECDestinatario = jsonMyDataReader("emailAtt").ToString
-                    客户地址 = jsonMyDataReader("Address").ToString
-                    客户邮编 = jsonMyDataReader("PostalCode").ToString
-                    客户城市 = jsonMyDataReader("City").ToString.ToUpper
-                    客户省 = jsonMyDataReader("Region").ToString.ToUpper
-                    客户国家编号 = jsonMyDataReader("Country").ToString.ToUpper
+                    客户姓名 = reader("CompanyName").ToString
+                    客户税号 = reader("TaxNumber").ToString
+                    客户税号2 = reader("TaxNumber2").ToString
+                    CodiceDestinatario = reader("TaxNumberAtt").ToString.ToUpper
+                    PECDestinatario = reader("emailAtt").ToString
+                    客户地址 = reader("Address").ToString
+                    客户邮编 = reader("PostalCode").ToString
+                    客户城市 = reader("City").ToString.ToUpper
+                    客户省 = reader("Region").ToString.ToUpper
+                    客户国家编号 = reader("Country").ToString.ToUpper
                 End While
-                jsonMyDataReader.Close()
+                reader.Close()
                 Conn5.Close()
             Catch
             End Try
@@ -1042,8 +1040,7 @@ Public Class ClassExpToFile
             ' Ampersands in the concatenated text are escaped so LoadXml can parse it; the body
             ' from WriteXml is escaped already. Full-width commas become ASCII commas.
             Dim s2S As String = (s2 & s4S).Replace("&", "&amp;") & bodyXmlStr & s6S & s2_2
-            temp = s0_2
-            stemp = (s0 & s1End).Replace("&", "&amp;") & s2S & temp
+            stemp = (s0 & s1End).Replace("&", "&amp;") & s2S & s0_2
             stemp = stemp.Replace("，", ",")
             Dim doc As New XmlDocument()
             ' With no resolver, loading fetches no external DTDs or entities.
