@@ -64,7 +64,6 @@ SELECT CustomerID as ID
         public static List<Clients> 查询(string 查询文字, string ClientID = "")
         {
             string 查询 = "";
-            string 照片 = Login.Session.PhotoServer;
             if (查询文字.Length > 0)
             {
                 Console.WriteLine("查询关键字 [" + 查询文字 + "]");
@@ -106,14 +105,14 @@ SELECT CustomerID as ID
       ,PriceType={5}
       ,VIPID=N'{6}' 
        Where CustomerID={7}",
-                         (object)SQL转义(客户.客户名称),
-                         (object)SQL转义(客户.地址),
-                         (object)SQL转义(客户.电话),
-                         (object)SQL转义(客户.备注),
-                         (object)SQL转义(客户.税号),
-                         (object)客户.价格方式,
-                         (object)SQL转义(客户.VIP卡号),
-                         (object)客户.ID
+                         SQL转义(客户.客户名称),
+                         SQL转义(客户.地址),
+                         SQL转义(客户.电话),
+                         SQL转义(客户.备注),
+                         SQL转义(客户.税号),
+                         客户.价格方式,
+                         SQL转义(客户.VIP卡号),
+                         客户.ID
                      ), false, false);
             }
             else
@@ -130,13 +129,13 @@ SELECT CustomerID as ID
             {5},
             N'{6}'
             ) select scope_identity()",
-                        (object)SQL转义(客户.客户名称),
-                        (object)SQL转义(客户.地址),
-                        (object)SQL转义(客户.电话),
-                        (object)SQL转义(客户.备注),
-                        (object)SQL转义(客户.税号),
-                        (object)客户.价格方式,
-                        (object)SQL转义(客户.VIP卡号)
+                        SQL转义(客户.客户名称),
+                        SQL转义(客户.地址),
+                        SQL转义(客户.电话),
+                        SQL转义(客户.备注),
+                        SQL转义(客户.税号),
+                        客户.价格方式,
+                        SQL转义(客户.VIP卡号)
                     ), false, false);
             }
             Console.WriteLine("客户更新:" + 修改数据);

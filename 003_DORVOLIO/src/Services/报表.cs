@@ -164,7 +164,6 @@ FROM      [Order Details]
         {
             string 日期条件 = "BETWEEN '" + 转换.ConvDate(Date1) + " 0:0:0' AND '" + 转换.ConvDate(Date2) + " 23:59:59'";
             string 查询 = "WHERE (Orders.OrderDate " + 日期条件 + ") ";
-            string 照片 = Login.Session.PhotoServer;
             if (查询条件.Length > 0)
             {
                 查询 +=" " + 查询条件 + " ";
@@ -186,7 +185,6 @@ FROM      [Order Details]
         {
             string 日期条件 = "BETWEEN '" + 转换.ConvDate(Date1) + " 0:0:0' AND '" + 转换.ConvDate(Date2) + " 23:59:59'";
             string 查询 = "WHERE (Orders.OrderDate " + 日期条件 + ") ";
-            string 照片 = Login.Session.PhotoServer;
             if (查询条件.Length > 0)
             {
                 查询 += " " + 查询条件 + " ";

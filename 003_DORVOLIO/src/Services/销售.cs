@@ -252,10 +252,9 @@ ORDER BY derivedtbl_1.Quantity desc,DATALENGTH(Products.UserCode),Products.UserC
              and JSON_VALUE(fjson, '$.UKEY') is not null ) and OrderID = {New_OrderID}");
 
             List<Order> items = (List<Order>)DORVOLIO.数据连接.查询($"{报表.单据列表} WHERE   (Orders.OrderID = {New_OrderID}) ", 指定格式.销售表);
-            var rr = items[0];
 
 
-            return rr;
+            return items[0];
 
         }
         public static async Task<string> 商品下单Async(string SQL_OrderID, int SQL_Quantity, string SQL_BarCode, double SQL_UnitPrice, string SQL_Discount = "")
@@ -302,11 +301,11 @@ ORDER BY derivedtbl_1.Quantity desc,DATALENGTH(Products.UserCode),Products.UserC
 
         public static Order 单据合计(string SQL_OrderID, Order OrderInfo)
         {
-            var aa = MsSQL.SQL_quiry1($@"SELECT   sum(UnitPrice* Quantity*(100-Discount)/100)  FROM [Order Details] where OrderID=" + SqlNumber(SQL_OrderID));
+            var 合计 = MsSQL.SQL_quiry1($@"SELECT   sum(UnitPrice* Quantity*(100-Discount)/100)  FROM [Order Details] where OrderID=" + SqlNumber(SQL_OrderID));
 
-            if (aa.IsNumeric())
+            if (合计.IsNumeric())
             {
-                OrderInfo.合计 = double.Parse(aa);
+                OrderInfo.合计 = double.Parse(合计);
             }
             else
             {
