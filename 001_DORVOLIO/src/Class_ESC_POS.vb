@@ -376,14 +376,6 @@ Public Class Class_ESC_POS
                 MsgBoxDS(PrnError, "系统提示")
                 Exit Sub
             End If
-            Dim echantronic As String
-            Dim notImplemented As String
-            Dim actionUnknown As String
-            Dim echantronicRetour As String
-
-            echantronic = CRLF
-            notImplemented = ESC
-            actionUnknown = GS
             Dim monFile As FileStream
             Dim sr As StreamReader
             Dim sw As StreamWriter
