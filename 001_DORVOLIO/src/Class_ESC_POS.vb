@@ -462,13 +462,13 @@ Public Class Class_ESC_POS
     End Sub
 
     'Print Title
-    Public Function PosTitleStr(left As Integer, bold As Boolean, fontsize As Integer, str1 As String) As String
+    Public Function PosTitleStr(justification As Integer, bold As Boolean, fontsize As Integer, str1 As String) As String
         Dim PrinterData As String
         PrinterData = ESC & "@" 'initialization
         If bold = True Then
             PrinterData = PrinterData & ESC & "E" & Chr(1) 'Setting bold
         End If
-        Select Case left
+        Select Case justification
             Case 0
                 PrinterData = PrinterData & ESC & "a" & Chr(0) 'Setting for left align
             Case 1
