@@ -168,7 +168,6 @@ Public Class winformCtrl
 
 
             End Try
-            Dim destf As String = System.Environment.GetFolderPath(Environment.SpecialFolder.System)
             Dim info As ProcessStartInfo = New ProcessStartInfo()
             info.FileName = AppPath & "\Fonts\SetupFonts.msi"
             ' UseShellExecute defaults to True in .NET Framework, so the .msi opens through its
