@@ -32,7 +32,7 @@ namespace renvaRio.Views
 
             // Lets testViewModel request navigation by sending a Type under "Hi"; the type must
             // have a public parameterless constructor and derive from Page, or CreateInstance or
-            // the cast throws. The subscription is never removed in the shown code.
+            // the cast throws. The subscription is never removed.
             MessagingCenter.Subscribe<testViewModel, Type>(this, "Hi", async (sender, arg) =>
             {
                 Page p = (Page)Activator.CreateInstance(arg);
@@ -58,14 +58,14 @@ namespace renvaRio.Views
             (sender as Button).Text = "I was just clicked!";
         }
 
-        async void OnColorSelectorClicked(object sender, EventArgs e)
+        async void OnCalculatorClicked(object sender, EventArgs e)
         {
             // Runs the data connection test before opening the calculator; the push waits until
             // this call returns.
             DORVOLIO.测试.测试数据连接();
             await Navigation.PushAsync(new renvaRio.Views.CalculatorGridXAML { BindingContext = null });
         }
-        void ClickCommand(object sender, EventArgs e)
+        void OnTestPrintClicked(object sender, EventArgs e)
         {
             DORVOLIO.测试.测试网络打印机();
         }
@@ -136,7 +136,7 @@ namespace renvaRio.Views
 
         Label label;
         /// <summary>
-        /// Relies on xxx having assigned label first; before that, label is null and this throws.
+        /// Relies on ShowStepper having assigned label first; before that, label is null and this throws.
         /// </summary>
         void OnStepperValueChanged(object sender, ValueChangedEventArgs e)
         {
@@ -147,7 +147,7 @@ namespace renvaRio.Views
         /// Builds a stepper from 0 to 36 in steps of 6 and replaces the whole page content,
         /// including the XAML layout.
         /// </summary>
-        void xxx()
+        void ShowStepper()
         {
             var stepper = new Stepper
             {
