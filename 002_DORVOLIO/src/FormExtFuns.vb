@@ -70,7 +70,6 @@ Public Class FormExtFuns
 
                         End Try
                         ToolStrip服务状态.Text = "打印推车" & args1(1)
-                        ToolStrip服务状态.Text = ToolStrip服务状态.Text
                     Case "printStockName"
                         Try
                             '库位
@@ -78,7 +77,6 @@ Public Class FormExtFuns
 
                         End Try
                         ToolStrip服务状态.Text = "打印库位" & args1(1)
-                        ToolStrip服务状态.Text = ToolStrip服务状态.Text
                 End Select
             End If
         End If
