@@ -14,18 +14,18 @@ namespace renvaRio.Views
         {
             InitializeComponent();
             // Leaving the search bar reruns the query with the current term.
-            this.searchBar.Unfocused += new EventHandler<FocusEventArgs>((sender, e) => { 初始化(); });
-            this.btnSearch.Clicked += new EventHandler((sender, e) => {
+            this.searchBar.Unfocused += (sender, e) => { 初始化(); };
+            this.btnSearch.Clicked += (sender, e) => {
                 this.searchBar.IsVisible = !this.searchBar.IsVisible;
                 if (this.searchBar.IsVisible) this.searchBar.Focus();
-            });
-            this.btnNew.Clicked += new EventHandler(async (sender, e) => {
+            };
+            this.btnNew.Clicked += async (sender, e) => {
                 await Navigation.PushAsync(new ClientEntryPage() { BindingContext = new Clients() });
-            });
-            this.listView.ItemSelected += new EventHandler<SelectedItemChangedEventArgs>(async (sender, e) => {
+            };
+            this.listView.ItemSelected += async (sender, e) => {
                 if(e.SelectedItem != null)
                     await Navigation.PushAsync(new ClientEntryPage() { BindingContext = e.SelectedItem as DORVOLIO.Models.Clients });
-            });
+            };
             MessagingCenter.Subscribe<ClientEntryPage, int>(this, "SelectClient", async (sender, arg) => {
                 if (!System.Linq.Enumerable.Contains(sender.Navigation.NavigationStack, this)) return; // chosen in another section, or this page is closed
                 // The page's own BindingContext holds the returned id; popping back fires

@@ -112,8 +112,7 @@ namespace renvaRio.Views
             // into the query that builds the rows.
             bool EditAble = (((Order)BindingContext).状态.Equals("服务中")|| ((Order)BindingContext).状态.StartsWith("锁定中", StringComparison.OrdinalIgnoreCase));
             // A null search text becomes an empty string for the query.
-            var _OrderItems = await DORVOLIO.Services.销售.查询商品Async(searchBar.Text == null ? "" : searchBar.Text, New_OrderID, EditAble, App.SettingsItems.ImageSaveToDB);                        
-            OrderItems = _OrderItems;            
+            OrderItems = await DORVOLIO.Services.销售.查询商品Async(searchBar.Text == null ? "" : searchBar.Text, New_OrderID, EditAble, App.SettingsItems.ImageSaveToDB);
             listViewOrder.ItemsSource = OrderItems;
             listViewOrdersListTotal.ItemsSource = await DORVOLIO.Services.报表.单据票脚Async(New_OrderID);
         }

@@ -103,7 +103,7 @@ namespace renvaRio.Views
             {
                 if (await DisplayActionSheet("选择图片",null,null, "拍照", "或从相册选择") == "拍照")
                 {
-                MediaFile mediaFile = await CrossMedia.Current.TakePhotoAsync(new Plugin.Media.Abstractions.StoreCameraMediaOptions
+                MediaFile file = await CrossMedia.Current.TakePhotoAsync(new Plugin.Media.Abstractions.StoreCameraMediaOptions
                 {
                     SaveToAlbum = true,
                     Directory = "Foxy",
@@ -112,7 +112,6 @@ namespace renvaRio.Views
                     CompressionQuality = 92
                 });
 
-                    MediaFile file = mediaFile;
                 if (file == null)
                     return;
                 var path = file.Path; // the factory runs after the media file is disposed
@@ -130,11 +129,10 @@ namespace renvaRio.Views
             }
                 else
                 {
-                    MediaFile mediaFile = await CrossMedia.Current.PickPhotoAsync(new Plugin.Media.Abstractions.PickMediaOptions
+                    MediaFile file = await CrossMedia.Current.PickPhotoAsync(new Plugin.Media.Abstractions.PickMediaOptions
                     {
                     });
 
-                    MediaFile file = mediaFile;
                     if (file == null)
                         return;
                     var path = file.Path;

@@ -7,7 +7,7 @@ namespace renvaRio.Views.Functions
     [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class MicrochartsPage : ContentPage
     {
-        Chart[] entries = Microcharts.Samples.Data.CreateXamarinSample();
+        Chart[] charts = Microcharts.Samples.Data.CreateXamarinSample();
 
         public MicrochartsPage()
         {
@@ -20,16 +20,14 @@ namespace renvaRio.Views.Functions
 
             // Shows the third sample on first display, independent of the stepper's starting
             // value.
-            var chart = entries[2];
-            this.chartView.Chart = chart;
+            this.chartView.Chart = charts[2];
         }
 
         private void Slider_ValueChanged(object sender, ValueChangedEventArgs e)
         {
             // Stepper values past the last index wrap to the first chart; with seven samples, 0 to
             // 6 map directly.
-            var chart = entries[(int)(e.NewValue > entries.Length - 1 ? 0 : e.NewValue)];
-            this.chartView.Chart = chart;
+            this.chartView.Chart = charts[(int)(e.NewValue > charts.Length - 1 ? 0 : e.NewValue)];
         }
     }
 }

@@ -27,7 +27,7 @@ namespace renvaRio.Views.Functions
             CrossNFC.Current.OnMessageReceived += (e) =>
             {//收到消息
                 // A blank tag, with no records, gives an empty message.
-                string message = (e as TagInfo).Records?.Length > 0 ? (e as TagInfo).Records[0].Message : "";
+                string message = e.Records?.Length > 0 ? e.Records[0].Message : "";
 
                 lblStatus2.Text = "OnMessageReceived." + message;
             };
@@ -39,7 +39,7 @@ namespace renvaRio.Views.Functions
             CrossNFC.Current.OnMessagePublished += (e) =>
             {//当发布没有NDEF负载的NFC标签时触发消息
                 // Published messages report the tag's serial number instead of a record message.
-                string message = (e as TagInfo).SerialNumber;
+                string message = e.SerialNumber;
                 lblStatus2.Text = "OnMessagePublished." + message;
             };
 

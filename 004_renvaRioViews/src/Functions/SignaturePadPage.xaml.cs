@@ -10,7 +10,7 @@ namespace renvaRio.Views.Functions
     [XamlCompilation(XamlCompilationOptions.Compile)]
     public partial class SignaturePadPage : ContentPage
     {
-        object strokes;
+        IEnumerable<IEnumerable<Point>> strokes;
 
         public SignaturePadPage()
         {
@@ -29,7 +29,7 @@ namespace renvaRio.Views.Functions
 
         private void Button2_Clicked(object sender, EventArgs e)
         {
-            signatureView.Strokes = (IEnumerable<IEnumerable<Point>>)strokes;
+            signatureView.Strokes = strokes;
         }
     }
 }
