@@ -40,16 +40,16 @@ Public Class FormExtFuns
                         Try
                             NotifyIcon1.Icon = My.Resources.Flower___Ice_24651
                             手撸控件.获取设置(My.Settings.cfgs)
-                            Dim aA(1) As String
-                            aA(0) = args1(1)
+                            Dim printArgs(1) As String
+                            printArgs(0) = args1(1)
                             ' The flag is passed as the string "True" or "False" inside the string
                             ' array.
-                            aA(1) = CheckBoxPDF.Checked
-                            Dim thread123 As New Thread(AddressOf 手撸控件.打印)
+                            printArgs(1) = CheckBoxPDF.Checked
+                            Dim printThread As New Thread(AddressOf 手撸控件.打印)
                             ' Printing runs off the UI thread so the form stays responsive during
                             ' a job.
-                            thread123.IsBackground = True '设置为后台线程，主线程关闭则后台也跟着关闭
-                            thread123.Start(aA)
+                            printThread.IsBackground = True '设置为后台线程，主线程关闭则后台也跟着关闭
+                            printThread.Start(printArgs)
 
                             txtLog.Text += vbCrLf & "打印" & args1(1)
                         Catch ex As Exception
@@ -119,8 +119,8 @@ Public Class FormExtFuns
                     Dim TaskText = reader.GetString(1)
                     ' A task such as "print=1001" becomes {"print", "1001"}; text without "="
                     ' yields one element and only updates the status.
-                    Dim TaskText1 = TaskText.Split("=")
-                    selectWebFun(TaskText1)
+                    Dim TaskParts = TaskText.Split("=")
+                    selectWebFun(TaskParts)
                     ' The row is marked done after dispatch, so it is not picked up again.
                     MsSQL.SQL_quiry1("update TaskList set Code='done' where ID=" & ID, False, False)
                 End While
