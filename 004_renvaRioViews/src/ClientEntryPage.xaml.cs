@@ -119,7 +119,7 @@ namespace renvaRio.Views
         }
         async void CameraButton_Clicked()
         {
-            Stream riderPhotoStream;
+            Stream photoStream;
             if (!CrossMedia.Current.IsCameraAvailable || !CrossMedia.Current.IsTakePhotoSupported)
             {
                 await DisplayAlert("没摄像头怎么破", "也许你的摄像头飘走了?", "Ok");
@@ -159,11 +159,11 @@ namespace renvaRio.Views
                     var path = file.Path;
                     UserLogo.Source = ImageSource.FromStream(() =>
                      {
-                         riderPhotoStream = File.OpenRead(path);
-                         return riderPhotoStream;
+                         photoStream = File.OpenRead(path);
+                         return photoStream;
                      });
-                    riderPhotoStream = file.GetStream();
-                    ((DORVOLIO.Models.Clients)BindingContext).Picture = riderPhotoStream;
+                    photoStream = file.GetStream();
+                    ((DORVOLIO.Models.Clients)BindingContext).Picture = photoStream;
                     ((DORVOLIO.Models.Clients)BindingContext).UpdateImage = true;
                     file.Dispose();
                 }
@@ -175,11 +175,11 @@ namespace renvaRio.Views
                     var path = file.Path;
                     UserLogo.Source = ImageSource.FromStream(() =>
                    {
-                       riderPhotoStream = File.OpenRead(path);
-                       return riderPhotoStream;
+                       photoStream = File.OpenRead(path);
+                       return photoStream;
                    });
-                    riderPhotoStream = file.GetStream();
-                    ((DORVOLIO.Models.Clients)BindingContext).Picture = riderPhotoStream;
+                    photoStream = file.GetStream();
+                    ((DORVOLIO.Models.Clients)BindingContext).Picture = photoStream;
                     ((DORVOLIO.Models.Clients)BindingContext).UpdateImage = true;
                     file.Dispose();
                 }

@@ -115,7 +115,7 @@ namespace renvaRio.Views
         }
         async void CameraButton_Clicked(object sender, EventArgs e)
         {
-            Stream riderPhotoStream = null;
+            Stream photoStream = null;
             if (!Authoritys.Sale_Product_Customer)
                 return;
             if (!Plugin.Media.CrossMedia.Current.IsCameraAvailable ||
@@ -156,14 +156,14 @@ namespace renvaRio.Views
                     // The factory opens a fresh stream each time the image loads. The next line
                     // opens a separate stream for the model.
                     var path = file.Path; // the factory runs after the media file is disposed
-                    PhotoImage.Source = ImageSource.FromStream(() => { var stream = File.OpenRead(path); riderPhotoStream = stream; return stream; });
-                    riderPhotoStream = file.GetStream();
+                    PhotoImage.Source = ImageSource.FromStream(() => { var stream = File.OpenRead(path); photoStream = stream; return stream; });
+                    photoStream = file.GetStream();
                     ((Products)BindingContext).图片 = file.Path;
                     // The file path is always stored. The image stream is kept on the model and
                     // flagged for update only when images are saved to the database.
                     if (App.SettingsItems.ImageSaveToDB)
                     {
-                        ((Products)BindingContext).Image = riderPhotoStream;
+                        ((Products)BindingContext).Image = photoStream;
                         ((Products)BindingContext).UpdateImage = true;
                     }
                     file.Dispose();
@@ -175,12 +175,12 @@ namespace renvaRio.Views
                         return;
 
                     var path = file.Path; // the factory runs after the media file is disposed
-                    PhotoImage.Source = ImageSource.FromStream(() => { var stream = File.OpenRead(path); riderPhotoStream = stream; return stream; });
-                    riderPhotoStream = file.GetStream();
+                    PhotoImage.Source = ImageSource.FromStream(() => { var stream = File.OpenRead(path); photoStream = stream; return stream; });
+                    photoStream = file.GetStream();
                     ((Products)BindingContext).图片 = file.Path;
                     if (App.SettingsItems.ImageSaveToDB)
                     {
-                        ((Products)BindingContext).Image = riderPhotoStream;
+                        ((Products)BindingContext).Image = photoStream;
                         ((Products)BindingContext).UpdateImage = true;
                     }
                     file.Dispose();

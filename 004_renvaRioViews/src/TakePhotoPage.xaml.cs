@@ -81,7 +81,7 @@ namespace renvaRio.Views
 
         async void CameraButton_Clicked(object sender, EventArgs e)
         {
-            Stream riderPhotoStream;
+            Stream photoStream;
             if (!CrossMedia.Current.IsCameraAvailable || !CrossMedia.Current.IsTakePhotoSupported)
             {
                 await DisplayAlert("No hay camara", "No se deteca la camara.", "Ok");
@@ -129,10 +129,10 @@ namespace renvaRio.Views
                     var path = file.Path;
                     PhotoImage.Source = ImageSource.FromStream(() =>
                     {
-                        riderPhotoStream = File.OpenRead(path);
-                        return riderPhotoStream;
+                        photoStream = File.OpenRead(path);
+                        return photoStream;
                     });
-                    riderPhotoStream = file.GetStream();
+                    photoStream = file.GetStream();
                     file.Dispose();
                 }
                 else
@@ -145,10 +145,10 @@ namespace renvaRio.Views
                     var path = file.Path;
                     PhotoImage.Source = ImageSource.FromStream(() =>
                     {
-                        riderPhotoStream = File.OpenRead(path);
-                        return riderPhotoStream;
+                        photoStream = File.OpenRead(path);
+                        return photoStream;
                     });
-                    riderPhotoStream = file.GetStream();
+                    photoStream = file.GetStream();
                     file.Dispose();
                 }
 

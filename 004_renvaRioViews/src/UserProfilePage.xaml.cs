@@ -83,7 +83,7 @@ namespace renvaRio.Views
 
         async void CameraButton_Clicked()
         {
-            Stream riderPhotoStream;
+            Stream photoStream;
             if (!CrossMedia.Current.IsCameraAvailable || !CrossMedia.Current.IsTakePhotoSupported)
             {
                 await DisplayAlert("没摄像头怎么破", "也许你的摄像头飘走了?", "Ok");
@@ -117,13 +117,13 @@ namespace renvaRio.Views
                 var path = file.Path; // the factory runs after the media file is disposed
                 UserLogo.Source = ImageSource.FromStream(() =>
                 {
-                    riderPhotoStream = File.OpenRead(path);
-                    return riderPhotoStream;
+                    photoStream = File.OpenRead(path);
+                    return photoStream;
                 });
 
-                    riderPhotoStream = file.GetStream();
+                    photoStream = file.GetStream();
 
-                    await DORVOLIO.Services.其他.个人配置更新.更新Async(riderPhotoStream, DORVOLIO.Authoritys.EmployeeID);
+                    await DORVOLIO.Services.其他.个人配置更新.更新Async(photoStream, DORVOLIO.Authoritys.EmployeeID);
                     
                     file.Dispose();
             }
@@ -138,13 +138,13 @@ namespace renvaRio.Views
                     var path = file.Path;
                     UserLogo.Source = ImageSource.FromStream(() =>
                     {
-                        riderPhotoStream = File.OpenRead(path);
-                        return riderPhotoStream;
+                        photoStream = File.OpenRead(path);
+                        return photoStream;
                     });
 
-                    riderPhotoStream = file.GetStream();
+                    photoStream = file.GetStream();
 
-                    await DORVOLIO.Services.其他.个人配置更新.更新Async(riderPhotoStream, DORVOLIO.Authoritys.EmployeeID);
+                    await DORVOLIO.Services.其他.个人配置更新.更新Async(photoStream, DORVOLIO.Authoritys.EmployeeID);
 
                     file.Dispose();
 
