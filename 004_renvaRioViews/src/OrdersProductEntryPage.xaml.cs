@@ -100,16 +100,16 @@ namespace renvaRio.Views
             string SQL_Quiry = String.Format(CultureInfo.InvariantCulture, "Select  sum(Quantity) As QuantityTotal" +
                                "  FROM [Order Details] where OrderID={0} And  BarCode = N'{1}' and UnitPrice={2}", SQL_OrderID, SQL_BarCode?.Replace("'", "''"), SQL_UnitPrice);
 
-            string is_existProduct = DORVOLIO.MsSQL.SQL_quiry1(SQL_Quiry, true, false);
-            if (is_existProduct.Length > 0)
+            string existingQty = DORVOLIO.MsSQL.SQL_quiry1(SQL_Quiry, true, false);
+            if (existingQty.Length > 0)
             {
-                is_existProduct = string.Format("{0:0}", double.Parse(is_existProduct));
-                var choose = await DisplayActionSheet($"如何使用新价格({SelectedPrice})? \r\n(数量:{is_existProduct})", null, null, "切换到存在的数量", "改为选定价格", "保持原价格", "新开一行");
+                existingQty = string.Format("{0:0}", double.Parse(existingQty));
+                var choose = await DisplayActionSheet($"如何使用新价格({SelectedPrice})? \r\n(数量:{existingQty})", null, null, "切换到存在的数量", "改为选定价格", "保持原价格", "新开一行");
 
                 switch (choose)
                 {
                     case "切换到存在的数量":
-                        qty.Text = is_existProduct;
+                        qty.Text = existingQty;
                         break;
                     case "保持原价格":
                         pickerPrice.SelectedItem = note.价格.ToString("N2");
