@@ -72,8 +72,8 @@ namespace renvaRio
 
             DependencyService.Register<MockDataStore>();
             MainPage = new MainPage();
-            // Also after a failed auto-login, and only now that MainPage can show its alert: a
-            // connection that has just failed fails again at once, so its await may not wait.
+            // Whether or not the auto-login succeeded, and once MainPage is there to show its alert:
+            // a connection that has just failed fails again at once, so its await may not wait.
             初始化(con);
 
             Console.WriteLine(String.Format("\r\n***初始化3耗时:{0}毫秒", swpub.ElapsedMilliseconds));
