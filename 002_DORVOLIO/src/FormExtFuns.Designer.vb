@@ -24,13 +24,13 @@ Partial Class FormExtFuns
     Private Sub InitializeComponent()
         Me.components = New System.ComponentModel.Container()
         Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(FormExtFuns))
-        Me.btnNewToken = New System.Windows.Forms.Button()
+        Me.btnDebugMode = New System.Windows.Forms.Button()
         Me.btnCajon2 = New System.Windows.Forms.Button()
-        Me.打印服务器ToolStripMenuItem = New System.Windows.Forms.Button()
-        Me.ButtonSyncPhoto = New System.Windows.Forms.Button()
-        Me.ToolStrip服务状态 = New System.Windows.Forms.Label()
+        Me.Button打印服务器 = New System.Windows.Forms.Button()
+        Me.ButtonPDF文件夹 = New System.Windows.Forms.Button()
+        Me.Label服务状态 = New System.Windows.Forms.Label()
         Me.Panel1 = New System.Windows.Forms.Panel()
-        Me.自动启动打印服务器ToolStripMenuItem = New System.Windows.Forms.CheckBox()
+        Me.CheckBox自动启动打印服务器 = New System.Windows.Forms.CheckBox()
         Me.CheckBoxPDF = New System.Windows.Forms.CheckBox()
         Me.btnCHN2 = New System.Windows.Forms.Button()
         Me.btnES2 = New System.Windows.Forms.Button()
@@ -54,21 +54,21 @@ Partial Class FormExtFuns
         Me.ContextMenuStrip1.SuspendLayout()
         Me.SuspendLayout()
         '
-        'btnNewToken
+        'btnDebugMode
         '
-        Me.btnNewToken.BackColor = System.Drawing.Color.White
-        Me.btnNewToken.FlatStyle = System.Windows.Forms.FlatStyle.Flat
-        Me.btnNewToken.Font = New System.Drawing.Font("Arial", 9.0!)
-        Me.btnNewToken.ForeColor = System.Drawing.Color.Black
-        Me.btnNewToken.ImeMode = System.Windows.Forms.ImeMode.NoControl
-        Me.btnNewToken.Location = New System.Drawing.Point(6, 150)
-        Me.btnNewToken.Margin = New System.Windows.Forms.Padding(6)
-        Me.btnNewToken.Name = "btnNewToken"
-        Me.btnNewToken.Size = New System.Drawing.Size(60, 60)
-        Me.btnNewToken.TabIndex = 10
-        Me.btnNewToken.Tag = "Cajon"
-        Me.btnNewToken.Text = "新TOKEN"
-        Me.btnNewToken.UseVisualStyleBackColor = False
+        Me.btnDebugMode.BackColor = System.Drawing.Color.White
+        Me.btnDebugMode.FlatStyle = System.Windows.Forms.FlatStyle.Flat
+        Me.btnDebugMode.Font = New System.Drawing.Font("Arial", 9.0!)
+        Me.btnDebugMode.ForeColor = System.Drawing.Color.Black
+        Me.btnDebugMode.ImeMode = System.Windows.Forms.ImeMode.NoControl
+        Me.btnDebugMode.Location = New System.Drawing.Point(6, 150)
+        Me.btnDebugMode.Margin = New System.Windows.Forms.Padding(6)
+        Me.btnDebugMode.Name = "btnDebugMode"
+        Me.btnDebugMode.Size = New System.Drawing.Size(60, 60)
+        Me.btnDebugMode.TabIndex = 10
+        Me.btnDebugMode.Tag = "Cajon"
+        Me.btnDebugMode.Text = "新TOKEN"
+        Me.btnDebugMode.UseVisualStyleBackColor = False
         '
         'btnCajon2
         '
@@ -86,56 +86,56 @@ Partial Class FormExtFuns
         Me.btnCajon2.Text = "钱箱"
         Me.btnCajon2.UseVisualStyleBackColor = False
         '
-        '打印服务器ToolStripMenuItem
+        'Button打印服务器
         '
-        Me.打印服务器ToolStripMenuItem.BackColor = System.Drawing.Color.White
-        Me.打印服务器ToolStripMenuItem.FlatStyle = System.Windows.Forms.FlatStyle.Popup
-        Me.打印服务器ToolStripMenuItem.Font = New System.Drawing.Font("Arial", 10.0!)
-        Me.打印服务器ToolStripMenuItem.ForeColor = System.Drawing.Color.Black
-        Me.打印服务器ToolStripMenuItem.ImeMode = System.Windows.Forms.ImeMode.NoControl
-        Me.打印服务器ToolStripMenuItem.Location = New System.Drawing.Point(6, 6)
-        Me.打印服务器ToolStripMenuItem.Margin = New System.Windows.Forms.Padding(6)
-        Me.打印服务器ToolStripMenuItem.Name = "打印服务器ToolStripMenuItem"
-        Me.打印服务器ToolStripMenuItem.Size = New System.Drawing.Size(60, 60)
-        Me.打印服务器ToolStripMenuItem.TabIndex = 80
-        Me.打印服务器ToolStripMenuItem.Tag = "Cajon"
-        Me.打印服务器ToolStripMenuItem.Text = "打印服务器"
-        Me.打印服务器ToolStripMenuItem.UseVisualStyleBackColor = False
+        Me.Button打印服务器.BackColor = System.Drawing.Color.White
+        Me.Button打印服务器.FlatStyle = System.Windows.Forms.FlatStyle.Popup
+        Me.Button打印服务器.Font = New System.Drawing.Font("Arial", 10.0!)
+        Me.Button打印服务器.ForeColor = System.Drawing.Color.Black
+        Me.Button打印服务器.ImeMode = System.Windows.Forms.ImeMode.NoControl
+        Me.Button打印服务器.Location = New System.Drawing.Point(6, 6)
+        Me.Button打印服务器.Margin = New System.Windows.Forms.Padding(6)
+        Me.Button打印服务器.Name = "Button打印服务器"
+        Me.Button打印服务器.Size = New System.Drawing.Size(60, 60)
+        Me.Button打印服务器.TabIndex = 80
+        Me.Button打印服务器.Tag = "Cajon"
+        Me.Button打印服务器.Text = "打印服务器"
+        Me.Button打印服务器.UseVisualStyleBackColor = False
         '
-        'ButtonSyncPhoto
+        'ButtonPDF文件夹
         '
-        Me.ButtonSyncPhoto.BackColor = System.Drawing.Color.White
-        Me.ButtonSyncPhoto.FlatStyle = System.Windows.Forms.FlatStyle.Flat
-        Me.ButtonSyncPhoto.Font = New System.Drawing.Font("Arial", 9.0!)
-        Me.ButtonSyncPhoto.ForeColor = System.Drawing.Color.Black
-        Me.ButtonSyncPhoto.ImeMode = System.Windows.Forms.ImeMode.NoControl
-        Me.ButtonSyncPhoto.Location = New System.Drawing.Point(78, 78)
-        Me.ButtonSyncPhoto.Margin = New System.Windows.Forms.Padding(6)
-        Me.ButtonSyncPhoto.Name = "ButtonSyncPhoto"
-        Me.ButtonSyncPhoto.Size = New System.Drawing.Size(60, 60)
-        Me.ButtonSyncPhoto.TabIndex = 79
-        Me.ButtonSyncPhoto.Tag = "Cajon"
-        Me.ButtonSyncPhoto.Text = "PDF"
-        Me.ButtonSyncPhoto.UseVisualStyleBackColor = False
+        Me.ButtonPDF文件夹.BackColor = System.Drawing.Color.White
+        Me.ButtonPDF文件夹.FlatStyle = System.Windows.Forms.FlatStyle.Flat
+        Me.ButtonPDF文件夹.Font = New System.Drawing.Font("Arial", 9.0!)
+        Me.ButtonPDF文件夹.ForeColor = System.Drawing.Color.Black
+        Me.ButtonPDF文件夹.ImeMode = System.Windows.Forms.ImeMode.NoControl
+        Me.ButtonPDF文件夹.Location = New System.Drawing.Point(78, 78)
+        Me.ButtonPDF文件夹.Margin = New System.Windows.Forms.Padding(6)
+        Me.ButtonPDF文件夹.Name = "ButtonPDF文件夹"
+        Me.ButtonPDF文件夹.Size = New System.Drawing.Size(60, 60)
+        Me.ButtonPDF文件夹.TabIndex = 79
+        Me.ButtonPDF文件夹.Tag = "Cajon"
+        Me.ButtonPDF文件夹.Text = "PDF"
+        Me.ButtonPDF文件夹.UseVisualStyleBackColor = False
         '
-        'ToolStrip服务状态
+        'Label服务状态
         '
-        Me.ToolStrip服务状态.ImeMode = System.Windows.Forms.ImeMode.NoControl
-        Me.ToolStrip服务状态.Location = New System.Drawing.Point(6, 0)
-        Me.ToolStrip服务状态.Margin = New System.Windows.Forms.Padding(6, 0, 6, 0)
-        Me.ToolStrip服务状态.Name = "ToolStrip服务状态"
-        Me.ToolStrip服务状态.Padding = New System.Windows.Forms.Padding(2)
-        Me.ToolStrip服务状态.Size = New System.Drawing.Size(119, 31)
-        Me.ToolStrip服务状态.TabIndex = 82
-        Me.ToolStrip服务状态.Text = "状态"
-        Me.ToolStrip服务状态.TextAlign = System.Drawing.ContentAlignment.MiddleCenter
+        Me.Label服务状态.ImeMode = System.Windows.Forms.ImeMode.NoControl
+        Me.Label服务状态.Location = New System.Drawing.Point(6, 0)
+        Me.Label服务状态.Margin = New System.Windows.Forms.Padding(6, 0, 6, 0)
+        Me.Label服务状态.Name = "Label服务状态"
+        Me.Label服务状态.Padding = New System.Windows.Forms.Padding(2)
+        Me.Label服务状态.Size = New System.Drawing.Size(119, 31)
+        Me.Label服务状态.TabIndex = 82
+        Me.Label服务状态.Text = "状态"
+        Me.Label服务状态.TextAlign = System.Drawing.ContentAlignment.MiddleCenter
         '
         'Panel1
         '
         Me.Panel1.BackColor = System.Drawing.Color.White
         Me.Panel1.BorderStyle = System.Windows.Forms.BorderStyle.FixedSingle
-        Me.Panel1.Controls.Add(Me.自动启动打印服务器ToolStripMenuItem)
-        Me.Panel1.Controls.Add(Me.ToolStrip服务状态)
+        Me.Panel1.Controls.Add(Me.CheckBox自动启动打印服务器)
+        Me.Panel1.Controls.Add(Me.Label服务状态)
         Me.Panel1.Controls.Add(Me.CheckBoxPDF)
         Me.Panel1.Location = New System.Drawing.Point(150, 6)
         Me.Panel1.Margin = New System.Windows.Forms.Padding(6)
@@ -143,21 +143,21 @@ Partial Class FormExtFuns
         Me.Panel1.Size = New System.Drawing.Size(132, 60)
         Me.Panel1.TabIndex = 87
         '
-        '自动启动打印服务器ToolStripMenuItem
+        'CheckBox自动启动打印服务器
         '
-        Me.自动启动打印服务器ToolStripMenuItem.AutoSize = True
-        Me.自动启动打印服务器ToolStripMenuItem.Checked = Global.DORVOLIO.My.MySettings.Default.AutoStartPrintServer
-        Me.自动启动打印服务器ToolStripMenuItem.DataBindings.Add(New System.Windows.Forms.Binding("Checked", Global.DORVOLIO.My.MySettings.Default, "AutoStartPrintServer", True, System.Windows.Forms.DataSourceUpdateMode.OnPropertyChanged))
-        Me.自动启动打印服务器ToolStripMenuItem.Font = New System.Drawing.Font("Arial", 9.0!)
-        Me.自动启动打印服务器ToolStripMenuItem.ImeMode = System.Windows.Forms.ImeMode.NoControl
-        Me.自动启动打印服务器ToolStripMenuItem.Location = New System.Drawing.Point(61, 36)
-        Me.自动启动打印服务器ToolStripMenuItem.Margin = New System.Windows.Forms.Padding(6)
-        Me.自动启动打印服务器ToolStripMenuItem.Name = "自动启动打印服务器ToolStripMenuItem"
-        Me.自动启动打印服务器ToolStripMenuItem.Padding = New System.Windows.Forms.Padding(12, 2, 2, 2)
-        Me.自动启动打印服务器ToolStripMenuItem.Size = New System.Drawing.Size(64, 23)
-        Me.自动启动打印服务器ToolStripMenuItem.TabIndex = 81
-        Me.自动启动打印服务器ToolStripMenuItem.Text = "Auto"
-        Me.自动启动打印服务器ToolStripMenuItem.UseVisualStyleBackColor = True
+        Me.CheckBox自动启动打印服务器.AutoSize = True
+        Me.CheckBox自动启动打印服务器.Checked = Global.DORVOLIO.My.MySettings.Default.AutoStartPrintServer
+        Me.CheckBox自动启动打印服务器.DataBindings.Add(New System.Windows.Forms.Binding("Checked", Global.DORVOLIO.My.MySettings.Default, "AutoStartPrintServer", True, System.Windows.Forms.DataSourceUpdateMode.OnPropertyChanged))
+        Me.CheckBox自动启动打印服务器.Font = New System.Drawing.Font("Arial", 9.0!)
+        Me.CheckBox自动启动打印服务器.ImeMode = System.Windows.Forms.ImeMode.NoControl
+        Me.CheckBox自动启动打印服务器.Location = New System.Drawing.Point(61, 36)
+        Me.CheckBox自动启动打印服务器.Margin = New System.Windows.Forms.Padding(6)
+        Me.CheckBox自动启动打印服务器.Name = "CheckBox自动启动打印服务器"
+        Me.CheckBox自动启动打印服务器.Padding = New System.Windows.Forms.Padding(12, 2, 2, 2)
+        Me.CheckBox自动启动打印服务器.Size = New System.Drawing.Size(64, 23)
+        Me.CheckBox自动启动打印服务器.TabIndex = 81
+        Me.CheckBox自动启动打印服务器.Text = "Auto"
+        Me.CheckBox自动启动打印服务器.UseVisualStyleBackColor = True
         '
         'CheckBoxPDF
         '
@@ -205,14 +205,14 @@ Partial Class FormExtFuns
         '
         'FlowLayoutPanel1
         '
-        Me.FlowLayoutPanel1.Controls.Add(Me.打印服务器ToolStripMenuItem)
+        Me.FlowLayoutPanel1.Controls.Add(Me.Button打印服务器)
         Me.FlowLayoutPanel1.Controls.Add(Me.btnReprint)
         Me.FlowLayoutPanel1.Controls.Add(Me.Panel1)
         Me.FlowLayoutPanel1.Controls.Add(Me.btnCajon2)
-        Me.FlowLayoutPanel1.Controls.Add(Me.ButtonSyncPhoto)
+        Me.FlowLayoutPanel1.Controls.Add(Me.ButtonPDF文件夹)
         Me.FlowLayoutPanel1.Controls.Add(Me.btnCHN2)
         Me.FlowLayoutPanel1.Controls.Add(Me.btnES2)
-        Me.FlowLayoutPanel1.Controls.Add(Me.btnNewToken)
+        Me.FlowLayoutPanel1.Controls.Add(Me.btnDebugMode)
         Me.FlowLayoutPanel1.Controls.Add(Me.btnTest100)
         Me.FlowLayoutPanel1.Controls.Add(Me.btnTest101)
         Me.FlowLayoutPanel1.Controls.Add(Me.btnTest102)
@@ -379,12 +379,12 @@ Partial Class FormExtFuns
 
     End Sub
 
-    Friend WithEvents btnNewToken As System.Windows.Forms.Button
+    Friend WithEvents btnDebugMode As System.Windows.Forms.Button
     Friend WithEvents btnCajon2 As System.Windows.Forms.Button
-    Friend WithEvents 打印服务器ToolStripMenuItem As System.Windows.Forms.Button
-    Friend WithEvents ButtonSyncPhoto As System.Windows.Forms.Button
-    Friend WithEvents ToolStrip服务状态 As System.Windows.Forms.Label
-    Friend WithEvents 自动启动打印服务器ToolStripMenuItem As System.Windows.Forms.CheckBox
+    Friend WithEvents Button打印服务器 As System.Windows.Forms.Button
+    Friend WithEvents ButtonPDF文件夹 As System.Windows.Forms.Button
+    Friend WithEvents Label服务状态 As System.Windows.Forms.Label
+    Friend WithEvents CheckBox自动启动打印服务器 As System.Windows.Forms.CheckBox
     Friend WithEvents Panel1 As System.Windows.Forms.Panel
     Friend WithEvents btnCHN2 As System.Windows.Forms.Button
     Friend WithEvents btnES2 As System.Windows.Forms.Button

@@ -12,28 +12,28 @@ Public Class FormExtFuns
     Private Event Completed As EventHandler
     Dim LoadFinish As Boolean = False
 
-    Private Sub Button打印服务器_Click(sender As Object, e As EventArgs) Handles 打印服务器ToolStripMenuItem.Click
+    Private Sub Button打印服务器_Click(sender As Object, e As EventArgs) Handles Button打印服务器.Click
         打印服务器()
     End Sub
     Private Sub 打印服务器()
         If TimerChkWebPrint.Enabled Then
             TimerChkWebPrint.Enabled = False
-            ToolStrip服务状态.Text = "停止"
+            Label服务状态.Text = "停止"
         Else
             TimerChkWebPrint.Enabled = True
-            ToolStrip服务状态.Text = "启动"
+            Label服务状态.Text = "启动"
         End If
     End Sub
     Delegate Sub selectWebFunGetBack(args1() As String)
     Private Sub selectWebFun(args1() As String)
         ' The poller and worker threads may call this, so control updates are marshalled to the UI
         ' thread.
-        If (ToolStrip服务状态.InvokeRequired) Then
+        If (Label服务状态.InvokeRequired) Then
             Dim d As New selectWebFunGetBack(AddressOf selectWebFun)
             Me.Invoke(d, New Object() {args1})
         Else
             If args1.Length = 1 Then
-                ToolStrip服务状态.Text = "收到请求"
+                Label服务状态.Text = "收到请求"
             Else
                 Select Case args1(0)
                     Case "print"
@@ -53,30 +53,30 @@ Public Class FormExtFuns
 
                             txtLog.Text += vbCrLf & "打印" & args1(1)
                         Catch ex As Exception
-                            ToolStrip服务状态.Text = "打开单据失败 "
+                            Label服务状态.Text = "打开单据失败 "
                             Exit Sub
                         End Try
-                        ToolStrip服务状态.Text = "打印申请" & args1(1)
+                        Label服务状态.Text = "打印申请" & args1(1)
                     Case "printTicket"
-                        ToolStrip服务状态.Text = "打印小票申请" & args1(1)
+                        Label服务状态.Text = "打印小票申请" & args1(1)
                     Case "printTicketED"
-                        ToolStrip服务状态.Text = "打印ED小票申请" & args1(1)
+                        Label服务状态.Text = "打印ED小票申请" & args1(1)
                     Case "tihuo"
-                        ToolStrip服务状态.Text = "打印提货单" & args1(1)
+                        Label服务状态.Text = "打印提货单" & args1(1)
                     Case "printCart"
                         Try
                             '推车
                         Catch ex As Exception
 
                         End Try
-                        ToolStrip服务状态.Text = "打印推车" & args1(1)
+                        Label服务状态.Text = "打印推车" & args1(1)
                     Case "printStockName"
                         Try
                             '库位
                         Catch ex As Exception
 
                         End Try
-                        ToolStrip服务状态.Text = "打印库位" & args1(1)
+                        Label服务状态.Text = "打印库位" & args1(1)
                 End Select
             End If
         End If
@@ -88,11 +88,11 @@ Public Class FormExtFuns
         TimerChkWebPrint.Enabled = False
         ' Flipping the label colour and tray icon on each tick serves as a visible heartbeat while
         ' polling runs.
-        If ToolStrip服务状态.BackColor = lbStatus_BackColor Then
-            ToolStrip服务状态.BackColor = Color.Green
+        If Label服务状态.BackColor = lbStatus_BackColor Then
+            Label服务状态.BackColor = Color.Green
             NotifyIcon1.Icon = My.Resources.sun
         Else
-            ToolStrip服务状态.BackColor = lbStatus_BackColor
+            Label服务状态.BackColor = lbStatus_BackColor
             NotifyIcon1.Icon = My.Resources.cloud_sun
         End If
         ' With no configuration from either source, nothing is polled.
@@ -135,13 +135,13 @@ Public Class FormExtFuns
     End Sub
 
     Private Sub FormExtFuns_Load(sender As Object, e As EventArgs) Handles MyBase.Load
-        btnNewToken.Text = If(My.Settings.debug, "调试", "生产")
+        btnDebugMode.Text = If(My.Settings.debug, "调试", "生产")
 
         AddHandler Completed, AddressOf ThreadCompletedQ
 
         ' The original colour must be captured before polling starts, because the tick compares
         ' against it.
-        lbStatus_BackColor = ToolStrip服务状态.BackColor
+        lbStatus_BackColor = Label服务状态.BackColor
         If My.Settings.AutoStartPrintServer Then
             打印服务器()
         Else
@@ -163,11 +163,11 @@ Public Class FormExtFuns
         WindowState = FormWindowState.Minimized
     End Sub
 
-    Private Sub btnNewToken_Click(sender As Object, e As EventArgs) Handles btnNewToken.Click
+    Private Sub btnDebugMode_Click(sender As Object, e As EventArgs) Handles btnDebugMode.Click
         ' The mode is saved at once so it survives a restart.
         My.Settings.debug = Not My.Settings.debug
         My.Settings.Save()
-        btnNewToken.Text = If(My.Settings.debug, "调试", "生产")
+        btnDebugMode.Text = If(My.Settings.debug, "调试", "生产")
     End Sub
 
     Private Sub btnReprint_Click(sender As Object, e As EventArgs) Handles btnReprint.Click
@@ -298,7 +298,7 @@ Public Class FormExtFuns
         Me.Hide()
     End Sub
 
-    Private Sub ButtonSyncPhoto_Click(sender As Object, e As EventArgs) Handles ButtonSyncPhoto.Click
+    Private Sub ButtonPDF文件夹_Click(sender As Object, e As EventArgs) Handles ButtonPDF文件夹.Click
         Try
             ' Errors such as a missing folder are ignored.
             Process.Start(My.Computer.FileSystem.SpecialDirectories.Desktop + "\EXP_PDF")
