@@ -231,7 +231,7 @@ Public Class FormExtFuns
                 msg = String.Format("{0} , 单号 {1} 不存在 ", Now.ToString, arr1(0))
                 Console.WriteLine(msg)
                 Invoke(New 信息Delegate(AddressOf Thread信息Err), msg)
-                If Interlocked.Increment(ThreadRowCountCompleted) = ThreadRowCount Then ThreadRowCount = 0 : ThreadRowCountCompleted = 0 : Invoke(New initDelegate(AddressOf ThreadCompletedAll))
+                ThreadCompletedCount()
                 Exit Sub
             End If
             手撸控件.打印(arr1)
@@ -245,7 +245,7 @@ Public Class FormExtFuns
             ' After a failure the same order is retried once after 300 ms (arr1(4) marks the retry); when
             ' the retry fails too, it is counted as finished, as a missing order is.
             If arr1(4) Then
-                If Interlocked.Increment(ThreadRowCountCompleted) = ThreadRowCount Then ThreadRowCount = 0 : ThreadRowCountCompleted = 0 : Invoke(New initDelegate(AddressOf ThreadCompletedAll))
+                ThreadCompletedCount()
                 Exit Sub
             End If
             arr1(4) = True
@@ -259,6 +259,12 @@ Public Class FormExtFuns
     ''' </summary>
     Private Sub ThreadCompletedQ(sender As Object, e As EventArgs)
         Invoke(New initDelegate(AddressOf ThreadCompleted1))
+        ThreadCompletedCount()
+    End Sub
+    ''' <summary>
+    ''' Counts one finished order, also one that is missing or failed twice; the last one shows the summary.
+    ''' </summary>
+    Private Sub ThreadCompletedCount()
         ' When the last job finishes, the counters reset so the summary is shown once.
         If Interlocked.Increment(ThreadRowCountCompleted) = ThreadRowCount Then
             ThreadRowCount = 0
